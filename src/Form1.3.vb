@@ -38,9 +38,9 @@ Partial Public Class Form1
                     ' When a statement has no :25: line, "888888888" stands in as its account
                     ' number.
                     accntnum.Add(bl4tl.Where(Function(x) x.StartsWith(":25:")).Select(Function(x) x.Substring(x.LastIndexOf(":") + 1).Trim).DefaultIfEmpty("888888888").FirstOrDefault)
-                    origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":60")).Select(Function(x) FormatDates(x.Substring(((x.IndexOf(":"c) + 4)).ToString).Trim)).ToArray)
-                    origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":62")).Select(Function(x) FormatDates(x.Substring(((x.IndexOf(":"c) + 4)).ToString).Trim)).ToArray)
-                    origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":64:")).Select(Function(x) FormatDates(x.Substring(((x.IndexOf(":"c) + 4)).ToString).Trim)).ToArray)
+                    origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":60")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)
+                    origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":62")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)
+                    origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":64:")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)
                     filecount += 1
                 End If
             Next
@@ -89,9 +89,9 @@ Partial Public Class Form1
                         Dim bl4tl = FileParser.Block4ToList(bl4)
                         If bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":61:")).Select(Function(x) x).ToList.Count > 0 Then
                             accntnum.Add(bl4tl.Where(Function(x) x.StartsWith(":25:")).Select(Function(x) x.Substring(x.LastIndexOf(":") + 1).Trim).DefaultIfEmpty("888888888").FirstOrDefault)
-                            origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":60")).Select(Function(x) FormatDates(x.Substring(((x.IndexOf(":"c) + 4)).ToString).Trim)).ToArray)
-                            origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":62")).Select(Function(x) FormatDates(x.Substring(((x.IndexOf(":"c) + 4)).ToString).Trim)).ToArray)
-                            origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":64:")).Select(Function(x) FormatDates(x.Substring(((x.IndexOf(":"c) + 4)).ToString).Trim)).ToArray)
+                            origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":60")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)
+                            origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":62")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)
+                            origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":64:")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)
                         End If
                     Next
                     If accntnum.Count > 0 Then
@@ -117,9 +117,9 @@ Partial Public Class Form1
                         Dim bl4tl = FileParser.Block4ToList(bl4)
                         If bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":61:")).Select(Function(x) x).ToList.Count > 0 Then
                             accntnum.Add(bl4tl.Where(Function(x) x.StartsWith(":25:")).Select(Function(x) x.Substring(x.LastIndexOf(":") + 1).Trim).DefaultIfEmpty("888888888").FirstOrDefault)
-                            origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":60")).Select(Function(x) FormatDates(x.Substring(((x.IndexOf(":"c) + 4)).ToString).Trim)).ToArray)
-                            origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":62")).Select(Function(x) FormatDates(x.Substring(((x.IndexOf(":"c) + 4)).ToString).Trim)).ToArray)
-                            origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":64:")).Select(Function(x) FormatDates(x.Substring(((x.IndexOf(":"c) + 4)).ToString).Trim)).ToArray)
+                            origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":60")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)
+                            origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":62")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)
+                            origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":64:")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)
                         End If
                     Next
                     If Not badfiles.Contains(scanfile) Then
@@ -205,5 +205,4 @@ Partial Public Class Form1
             MainLabel.PushLast($"ERR: {ex.Message}")
         End Try
     End Sub
-    Private Property ProgressFlag As Progress(Of Dictionary(Of String, Object))
 End Class

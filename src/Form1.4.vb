@@ -19,6 +19,7 @@ Partial Public Class Form1
                 Task.WhenAll(Task.Run(Async Function() As Task(Of Boolean)
                                           Dim result = Await Windows.System.Launcher.LaunchUriAsync(New _
                                               Uri("ms-windows-store://assoc/?ProductId=YOUR_PRODUCT_ID"))
+                                          Return result
                                       End Function))
 
             Catch ex As Exception
@@ -71,7 +72,7 @@ Partial Public Class Form1
                     For Each line As String In System.Text.Encoding.ASCII.GetString(e).Split(ControlChars.Lf)
                         'galriNor MT940 to OFX Converter,2.0.1.0,13 March 2013
                         If line.StartsWith("galriNor MT940") Then
-                            vBuf = New Version(line.Split(","c).Last.Trim())
+                            vBuf = New Version(line.Split(","c)(1).Trim())
                             If vBuf > My.Application.Info.Version Then
                                 MainLabel.AddItem("Update available.")
                                 If MessageBox.Show(
@@ -131,6 +132,7 @@ Partial Public Class Form1
 
     Public Sub UpdateCallback(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs)
         MainLabel.PushLast("Ready to install update ... ")
+        updateFlag = True
         Me.Close()
     End Sub
 
@@ -168,6 +170,7 @@ Partial Public Class Form1
             Task.WhenAll(Task.Run(Async Function() As Task(Of Boolean)
                                       Dim result = Await Windows.System.Launcher.LaunchUriAsync(New _
                                           Uri("ms-windows-store://review/?ProductId=YOUR_PRODUCT_ID"))
+                                      Return result
                                   End Function))
         Catch ex As ArgumentNullException
             MainLabel.PushLast($"ERR: {ex.Message}")

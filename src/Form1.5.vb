@@ -14,6 +14,29 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
 #Region "Store Licensing"
+    ''' <summary>
+    ''' Gets the Store context once and registers the licence handler for its changes.
+    ''' </summary>
+    Private Sub InitializeLicense()
+        If context Is Nothing Then
+            context = StoreContext.GetDefault()
+            AddHandler context.OfflineLicensesChanged, AddressOf Context_OfflineLicensesChanged
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Learns the real path of this app's Downloads folder into DownloadsFolderUWP, and returns it,
+    ''' through a probe file that is deleted at once.
+    ''' </summary>
+    Private Async Function GetDownloadFolder() As Task(Of StorageFolder)
+        Dim probe As StorageFile = Await DownloadsFolder.CreateFileAsync("dummy.pkt", CreationCollisionOption.GenerateUniqueName)
+        If IO.Directory.Exists(IO.Path.GetDirectoryName(probe.Path)) Then
+            DownloadsFolderUWP = Await StorageFolder.GetFolderFromPathAsync(IO.Path.GetDirectoryName(probe.Path))
+        End If
+        Await probe.DeleteAsync(StorageDeleteOption.PermanentDelete)
+        Return DownloadsFolderUWP
+    End Function
+
     Private Async Sub Context_OfflineLicensesChanged(sender As StoreContext, args As Object)
 
         Try
@@ -71,10 +94,10 @@ Partial Public Class Form1
                             ' AddDays(15), so it shows once Now.ToOADate exceeds 45015.
                             If DateTime.FromOADate(My.Settings.reviewDate).AddDays(15).ToOADate < DateTime.Now.ToOADate Then
                                 If Forms.MessageBox.Show(String.Format("Would you like to rate and / or review iCreateOFX MT940 to QIF and OFX Converter in the Microsoft Store?{0}If you choose not to proceed at this time, we'll remind you in a fortnight.", vbNewLine), "Rating & Review", Forms.MessageBoxButtons.YesNo, Forms.MessageBoxIcon.Question) = Forms.DialogResult.Yes Then
-                                    ' The UI thread blocks until WriteProductJsonFileAsync
+                                    ' The UI thread blocks until RateApp
                                     ' completes. A failure inside it surfaces as the
                                     ' AggregateException caught below.
-                                    Dim goToStoreTask As Task(Of Boolean) = Task.Run(Function() WriteProductJsonFileAsync())
+                                    Dim goToStoreTask As Task(Of Boolean) = Task.Run(Function() RateApp())
                                     Task.WaitAll(New Task() {goToStoreTask})
 
                                     ' reviewCheck is set only when the store task reports success,
@@ -185,7 +208,7 @@ Cont:
                 ' Cancelling the picker falls back to the user's Documents folder.
                 My.Settings.scanfolder = If(IsNothing(directoryInfo) OrElse IsNothing(directoryInfo.Path), Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), directoryInfo.Path)
             End If
-            Dim svPath = Task.Run(AddressOf WriteQIFDownloadsAsync)
+            Dim svPath = Task.Run(AddressOf PrepareDownloadsFolder)
             Task.WaitAll(New Task() {svPath})
             My.Settings.Save()
         Else
@@ -268,6 +291,7 @@ Cont:
                 For Each outputType As String In New String() {"OFX", "QIF"}
 
                     Try
+                        filepath = If(outputType.Equals("OFX"), My.Settings.OFXuserDir, My.Settings.QIFuserDir)
                         If String.IsNullOrEmpty(filepath) Then
                             ' outputType: "OFX" or "QIF".
                             If outputType.Equals("OFX") Then

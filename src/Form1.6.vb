@@ -117,7 +117,7 @@ Partial Public Class Form1
             Else
                 LinkLabel2.Visible = True
                 Dim filePath = IO.Path.Combine(
-Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "iCreateOFX")
+Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "galriNor")
                 ' The trial start is the earlier of prodStrap and the licence file's creation
                 ' time. An empty prodStrap counts as today.
                 Dim days = {CDbl(If(Not String.IsNullOrEmpty(My.Settings.prodStrap), My.Settings.prodStrap, DateTime.Today.ToOADate().ToString)), File.GetCreationTime($"{filePath}\MT940License.lic").ToOADate()}.Min(Function(x) x)
@@ -149,6 +149,7 @@ Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "iCr
 
 
                     LinkLabel1.Text = My.Settings.scanfolder
+                    FileSystemWatcher1.Path = My.Settings.scanfolder
                     FileSystemWatcher1.EnableRaisingEvents = True
 
                     Await ConfirmSavePath()

@@ -118,6 +118,7 @@ Partial Public Class Form1
                     My.Settings.scanfolder = frm.SelectedPath()
                     My.Settings.Save()
                     LinkLabel1.Text = My.Settings.scanfolder
+                    FileSystemWatcher1.Path = My.Settings.scanfolder
                     BackgroundWorker1.RunWorkerAsync(New String() {"*.mt940", "*.txt", "*.sta"}.SelectMany(Function(filter) IO.Directory.GetFiles(My.Settings.scanfolder, filter, IO.SearchOption.TopDirectoryOnly)).ToArray)
                 End If
             End Using
@@ -141,12 +142,23 @@ Partial Public Class Form1
             End If
 
             Task.WhenAll({
-                Task.Run(AddressOf OFX_Web)
+                Task.Run(Sub() OFX_Web(userDir))
                     })
         Catch argexc As ArgumentNullException
             MainLabel.PushLast($"ERR: {argexc.Message}")
         Catch argexc As ArgumentException
             MainLabel.PushLast($"ERR: {argexc.Message}")
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Opens a save folder in the desktop's file browser, as LinkLabel1 opens the scan folder.
+    ''' </summary>
+    Private Sub OFX_Web(userDir As String)
+        Try
+            Process.Start(userDir)
+        Catch ex As Exception
+            MainLabel.PushLast($"ERR: {ex.Message}")
         End Try
     End Sub
 
