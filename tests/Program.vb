@@ -50,6 +50,9 @@ Friend Class Program
             .QIFBalances = False
             .showtoast = String.Empty
         End With
+        Dim seen As String = Nothing
+        While Ui.Boxes.TryDequeue(seen)
+        End While
         Ui.Answer = DialogResult.OK
         Ui.Folder = Nothing
     End Sub

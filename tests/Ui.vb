@@ -90,11 +90,18 @@ Friend NotInheritable Class Ui
         Return Run(Function() target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(target, args))
     End Function
 
-    Public Shared Function Samples() As String
+    ''' <summary>
+    ''' The nearest folder at or above the tests' output folder that holds the given path.
+    ''' </summary>
+    Public Shared Function Find(relative As String) As String
         Dim d = AppDomain.CurrentDomain.BaseDirectory
-        Do Until Directory.Exists(Path.Combine(d, "shared", "samples"))
+        Do Until Directory.Exists(Path.Combine(d, relative))
             d = Path.GetDirectoryName(d)
         Loop
-        Return Path.Combine(d, "shared", "samples")
+        Return Path.Combine(d, relative)
+    End Function
+
+    Public Shared Function Samples() As String
+        Return Find(Path.Combine("shared", "samples"))
     End Function
 End Class

@@ -40,3 +40,4 @@ cp "$cert/ca.crt" /usr/local/share/ca-certificates/updateserver-standin-ca.crt
 update-ca-certificates
 
 dotnet build "$here/UpdateServer.vbproj"
+dotnet build "$here/Installer/Installer.vbproj"
