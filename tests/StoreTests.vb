@@ -1,0 +1,45 @@
+Imports System.IO
+Imports Windows.Services.Store
+
+''' <summary>
+''' Packaged mode: the kernel32 stand-in answers as for a packaged process while PACKAGE_FULL_NAME
+''' is set.
+''' </summary>
+Public Class StoreTests
+
+    <Fact>
+    Public Sub UnpaidStoreDisablesTheWindowAndF8TestsIntoDownloads()
+        Using p As New Program()
+            Environment.SetEnvironmentVariable("PACKAGE_FULL_NAME", "MT940Parser_2.0.1.0_x64__test")
+            Try
+                p.Open("Store Licensing inactive.")
+                Assert.True(Ui.WaitFor(Function() Ui.Boxes.Any(Function(b) b.StartsWith("Store Licensing inactive."))))
+                Assert.False(Ui.Run(Function() p.Form.Button2.Enabled OrElse p.Form.LinkLabel1.Enabled))
+                Ui.CallPrivate(p.Form, "Form1_KeyDown", p.Form, New KeyEventArgs(Keys.F8))
+                Assert.True(Ui.WaitFor(Function() p.Lines.Contains("Win Store testing mode.")))
+                p.Out(Path.Combine(p.Root, "Downloads"), "one-account.ofx")
+                Assert.Equal(CStr(Date.Today.ToOADate), Program.Settings.showtoast)
+            Finally
+                Environment.SetEnvironmentVariable("PACKAGE_FULL_NAME", Nothing)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ActiveStoreLicenceConvertsTheScanFolderIntoDownloads()
+        Using p As New Program()
+            Environment.SetEnvironmentVariable("PACKAGE_FULL_NAME", "MT940Parser_2.0.1.0_x64__test")
+            StoreContext.SetTestLicense(True, False, Nothing)
+            Try
+                p.Open()
+                Assert.Contains("Product is Licensed in MS Store", p.Lines)
+                Dim qifOrOfx = p.Out(Path.Combine(p.Root, "Downloads"), "two-accounts.ofx")
+                Assert.Contains("<STMTTRN>", qifOrOfx)
+                Assert.Empty(Directory.GetFiles(p.Ofx))
+            Finally
+                StoreContext.SetTestLicense(False, False, Nothing)
+                Environment.SetEnvironmentVariable("PACKAGE_FULL_NAME", Nothing)
+            End Try
+        End Using
+    End Sub
+End Class
