@@ -293,8 +293,8 @@ Partial Class Form1
         Me.SplitContainer3.Orientation = System.Windows.Forms.Orientation.Horizontal
         Me.SplitContainer3.Panel1.Controls.Add(Me.GroupBox1)
         Me.SplitContainer3.Panel2.Controls.Add(Me.SplitContainer4)
-        Me.SplitContainer3.Size = New System.Drawing.Size(133, 184)
-        Me.SplitContainer3.SplitterDistance = 170
+        Me.SplitContainer3.Size = New System.Drawing.Size(133, 500)
+        Me.SplitContainer3.SplitterDistance = 145
         Me.SplitContainer3.TabIndex = 0
         '
         'GroupBox1
@@ -350,9 +350,9 @@ Partial Class Form1
         '
         'OFXCheck
         '
-        Me.OFXCheck.Location = New System.Drawing.Point(5, 58)
+        Me.OFXCheck.Location = New System.Drawing.Point(5, 56)
         Me.OFXCheck.Name = "OFXCheck"
-        Me.OFXCheck.Size = New System.Drawing.Size(125, 29)
+        Me.OFXCheck.Size = New System.Drawing.Size(125, 12)
         Me.OFXCheck.TabIndex = 4
         Me.OFXCheck.Text = "Notify (OFX/QIF)"
         '
@@ -367,8 +367,8 @@ Partial Class Form1
         Me.SplitContainer4.Panel2.Controls.Add(Me.LinkLabel3)
         Me.SplitContainer4.Panel2.Controls.Add(Me.LinkLabel2)
         Me.SplitContainer4.Panel2.Controls.Add(Me.Label7)
-        Me.SplitContainer4.Size = New System.Drawing.Size(133, 91)
-        Me.SplitContainer4.SplitterDistance = 140
+        Me.SplitContainer4.Size = New System.Drawing.Size(133, 300)
+        Me.SplitContainer4.SplitterDistance = 75
         Me.SplitContainer4.TabIndex = 1
         '
         'GroupBox2
