@@ -106,6 +106,7 @@ Partial Public Class Form1
             ' updated.
             Task.WaitAll(New Task() {UWP_Runner})
 
+            DataGridView1.Rows.Clear()
             LinkLabel1.Text = My.Settings.scanfolder
             BackgroundWorker1.RunWorkerAsync(New String() {"*.mt940", "*.txt", "*.sta"}.SelectMany(Function(filter) IO.Directory.GetFiles(My.Settings.scanfolder, filter, IO.SearchOption.TopDirectoryOnly)).ToArray)
         Else

@@ -42,4 +42,34 @@ Public Class StoreTests
             End Try
         End Using
     End Sub
+
+    <Fact>
+    Public Sub PackagedButton2ScansThePickedFolderAndKeepsItOnCancel()
+        Using p As New Program()
+            Environment.SetEnvironmentVariable("PACKAGE_FULL_NAME", "MT940Parser_2.0.1.0_x64__test")
+            StoreContext.SetTestLicense(True, False, Nothing)
+            Dim other = Path.Combine(p.Root, "other")
+            Directory.CreateDirectory(other)
+            File.Copy(Path.Combine(Ui.Samples(), "one-account.sta"), Path.Combine(other, "picked.sta"))
+            Try
+                p.Open()
+                Ui.Folder = other
+                Ui.Post(Sub() p.Form.Button2.PerformClick())
+                Assert.Equal(other, Ui.Run(Function() p.Form.LinkLabel1.Text))
+                Assert.Contains("<STMTTRN>", p.Out(Path.Combine(p.Root, "Downloads"), "picked.ofx"))
+                Assert.True(Ui.WaitFor(Function() Not p.Form.BackgroundWorker1.IsBusy))
+                Assert.Equal({"picked.sta"}, p.Rows().Select(Function(r) r.Split("|"c)(0)))
+
+                Dim shown = Ui.Boxes.Count
+                Ui.Folder = Nothing
+                Ui.Post(Sub() p.Form.Button2.PerformClick())
+                Assert.Equal(other, Ui.Run(Function() p.Form.LinkLabel1.Text))
+                Assert.Equal(shown + 1, Ui.Boxes.Count)
+                Assert.Equal(other, Program.Settings.scanfolder)
+            Finally
+                StoreContext.SetTestLicense(False, False, Nothing)
+                Environment.SetEnvironmentVariable("PACKAGE_FULL_NAME", Nothing)
+            End Try
+        End Using
+    End Sub
 End Class

@@ -7,13 +7,15 @@ Imports System.Threading
 ''' <summary>
 ''' Runs the program's windows on one UI thread with its own message loop, as the program's Main
 ''' does, and answers the modal boxes they open: message boxes with Answer, folder dialogs with
-''' Folder (Nothing cancels).
+''' Folder (Nothing cancels). The answers come from a timer of their own, so a box is answered
+''' also while the UI thread waits for it.
 ''' </summary>
 Friend NotInheritable Class Ui
     Private Shared ReadOnly marshal As Control = StartThread()
     Public Shared ReadOnly Boxes As New Concurrent.ConcurrentQueue(Of String)
     Public Shared Answer As DialogResult = DialogResult.OK
     Public Shared Folder As String = Nothing
+    Private Shared ReadOnly answerer As New System.Threading.Timer(AddressOf AnswerModals, Nothing, 100, 100)
 
     Private Shared Function StartThread() As Control
         Dim made As Control = Nothing
@@ -22,9 +24,6 @@ Friend NotInheritable Class Ui
                                 made = New Control()
                                 made.CreateControl()
                                 Dim h = made.Handle
-                                Dim timer As New System.Windows.Forms.Timer With {.Interval = 100}
-                                AddHandler timer.Tick, AddressOf AnswerModals
-                                timer.Start()
                                 ready.Set()
                                 Application.Run()
                             End Sub)
@@ -36,24 +35,34 @@ Friend NotInheritable Class Ui
     End Function
 
     ''' <summary>
+    ''' Hands each open modal box to its own thread to be answered.
+    ''' </summary>
+    Private Shared Sub AnswerModals(state As Object)
+        Try
+            For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
+                If f.Modal AndAlso Not TypeOf f Is MT940Parser.Validation Then f.BeginInvoke(Sub() AnswerModal(f))
+            Next
+        Catch ex As InvalidOperationException
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Mono's message box keeps its text in msgbox_text; its folder dialog is a form whose owner
     ''' field is the FolderBrowserDialog shown.
     ''' </summary>
-    Private Shared Sub AnswerModals(sender As Object, e As EventArgs)
-        For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
-            If Not f.Modal OrElse TypeOf f Is MT940Parser.Validation Then Continue For
-            Dim flags = BindingFlags.NonPublic Or BindingFlags.Instance
-            Boxes.Enqueue($"{f.Text}: {f.GetType().GetField("msgbox_text", flags)?.GetValue(f)}")
-            Dim dialog = TryCast(f.GetType().GetField("owner", flags)?.GetValue(f), FolderBrowserDialog)
-            If dialog Is Nothing Then
-                f.DialogResult = Answer
-            ElseIf Folder IsNot Nothing Then
-                dialog.SelectedPath = Folder
-                f.DialogResult = DialogResult.OK
-            Else
-                f.DialogResult = DialogResult.Cancel
-            End If
-        Next
+    Private Shared Sub AnswerModal(f As Form)
+        If Not f.Modal OrElse f.DialogResult <> DialogResult.None Then Return
+        Dim flags = BindingFlags.NonPublic Or BindingFlags.Instance
+        Boxes.Enqueue($"{f.Text}: {f.GetType().GetField("msgbox_text", flags)?.GetValue(f)}")
+        Dim dialog = TryCast(f.GetType().GetField("owner", flags)?.GetValue(f), FolderBrowserDialog)
+        If dialog Is Nothing Then
+            f.DialogResult = Answer
+        ElseIf Folder IsNot Nothing Then
+            dialog.SelectedPath = Folder
+            f.DialogResult = DialogResult.OK
+        Else
+            f.DialogResult = DialogResult.Cancel
+        End If
     End Sub
 
     Public Shared Function Run(Of T)(f As Func(Of T)) As T
