@@ -160,7 +160,7 @@ Public Class OFXClass
                                         New XElement("DTSTART", FormatDates(_balancesDict(i)(Currency)(2))),
                                         New XElement("DTEND", FormatDates(_balancesDict(i)(Currency)(0)))
                                       )
-            For Each row As DataRow In TranRows.Where(Function(x) x("Account").Equals(i)).Select(Function(x) x).ToArray()
+            For Each row As DataRow In TranRows.Where(Function(x) CStr(x("Account")).Trim().Equals(i)).Select(Function(x) x).ToArray()
                 up.Add(TransactionTag(row, Currency))
             Next
             LEDGERBAL = New XElement("LEDGERBAL")
@@ -238,7 +238,7 @@ Public Class OFXClass
                                     If(CStr(row("TRNTYPE")) = "CHECK" AndAlso (Not IsDBNull(row("Reference")) AndAlso CStr(row("Reference")).Length > 0), New XElement("CHECKNUM", cheque_12.Match(CStr(row("Reference"))).Value), Nothing),
                                   If(CheckNull(row), New XElement("REFNUM", limit_32.Match(CStr(row("Reference"))).Value), Nothing),
                                     If(IsDBNull(row("Payee")) OrElse CStr(row("Payee")).Length = 0, Nothing, New XElement("NAME", limit_32.Match(CStr(row("Payee"))).Value)),
-                                     If(IsDBNull(row("Memo")) OrElse CStr(row("Memo")).Length = 0, Nothing, New XElement("MEMO", row("Memo"))),
+                                     If(IsDBNull(row("Memo")) OrElse CStr(row("Memo")).Length = 0, Nothing, New XElement("MEMO", limit_255.Match(CStr(row("Memo"))).Value.Trim())),
                                     If(IsDBNull(row("Currency")) OrElse CStr(row("Currency")) = Currency, Nothing, CurrencyTag(row, primarycurrency))
                                ))
         End If
@@ -247,8 +247,10 @@ Public Class OFXClass
     Dim rates As List(Of CURrateBorse)
     Private Function CurrencyTag(row As DataRow, primarycurrency As String) As XElement
         Dim fxData As Dictionary(Of String, Object) = JSer.Deserialize(My.Settings.fxData, (New Object).GetType)
-        ' A missing primary currency or row currency falls back to a rate of "1".
-        Dim ele As New XElement("CURRENCY", New XElement("CURRATE", If(fxData.ContainsKey(primarycurrency), If(fxData(primarycurrency).ContainsKey(row("Currency")), fxData(primarycurrency).Item(row("Currency")), "1"), "1")), New XElement("CURSYM", row("Currency")))
+        ' Rates are keyed by account, then currency, as for the balances. A missing account or row
+        ' currency falls back to a rate of "1".
+        Dim account As String = CStr(row("Account")).Trim()
+        Dim ele As New XElement("CURRENCY", New XElement("CURRATE", If(fxData.ContainsKey(account), If(fxData(account).ContainsKey(row("Currency")), fxData(account).Item(row("Currency")), "1"), "1")), New XElement("CURSYM", row("Currency")))
         Return ele
     End Function
     ''' <summary>

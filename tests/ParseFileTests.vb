@@ -126,4 +126,22 @@ Public Class ParseFileTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub OfxMatchesPaddedAccountsAndRatesForeignRowsByAccount()
+        Dim r = Run(Stmt("111", "C090101EUR10,00", "C090102EUR10,00", ":61:090101C1,00NTRFA") & Stmt("111", "C090101USD5,00", "C090102USD5,00", ":61:090101D2,00NTRFB"))
+        Dim rows = DirectCast(r("table"), DataTable).Rows.Cast(Of DataRow).ToArray()
+        ' Fixed-width text columns hand accounts back padded.
+        For Each row In rows
+            row("Account") = $"{row("Account")}   "
+        Next
+        Program.Settings.fxData = "{""111"":{""EUR"":1,""USD"":1.5}}"
+        Try
+            Dim trns = New OFXClass With {._balancesDict = r("balances"), .TranRows = rows, .ofxver = "202"}.GetRoot().Descendants("STMTTRN").ToList()
+            Assert.Equal(2, trns.Count)
+            Assert.Equal("1.5", trns(1).Element("CURRENCY").Element("CURRATE").Value)
+        Finally
+            Program.Settings.fxData = String.Empty
+        End Try
+    End Sub
+
 End Class
