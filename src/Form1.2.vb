@@ -18,9 +18,13 @@ Partial Public Class Form1
                 If e.ChangeType = WatcherChangeTypes.Created Then
 
                     Thread.Sleep(200)
-                    ' RunWorkerAsync throws InvalidOperationException while the worker is busy.
-                    ' That exception is caught below without a message, so a file created during a
-                    ' run is not started.
+                    ' RunWorkerAsync throws InvalidOperationException while the worker is busy, so a
+                    ' file created during a run waits, with the window's messages still handled,
+                    ' until that run has ended.
+                    Do While Me.BackgroundWorker1.IsBusy
+                        Application.DoEvents()
+                        Thread.Sleep(100)
+                    Loop
                     Me.BackgroundWorker1.RunWorkerAsync(New String() {e.FullPath})
                 Else
 
@@ -72,19 +76,20 @@ Partial Public Class Form1
             Dim Lbl As LinkLabel = TryCast(sender, LinkLabel)
             ' Assigning Lbl.Text below raises this handler again, so the shortened text is
             ' measured anew.
-            Dim sz As Single = Lbl.CreateGraphics().MeasureString(Lbl.Text.Trim, Lbl.Font).Width
+            Dim sz As Single
+            Using g As Graphics = Lbl.CreateGraphics()
+                sz = g.MeasureString(Lbl.Text.Trim, Lbl.Font).Width
+            End Using
 
             If sz > 475 Then
 
                 Dim prx = Lbl.Text.Split(Path.DirectorySeparatorChar)
                 If prx.Count < 3 Then Exit Sub
 
-                ' Mid throws ArgumentException when prx(2) is shorter than seven characters. That
-                ' exception is reported by the handler below.
                 Dim v = prx.Where(Function(y) y.Trim.Length > 0).Select(Function(x) x).ToArray _
                         .Where(Function(y) y.Length > 7 AndAlso
                          String.Equals(Strings.Left(y, 3), "Win", StringComparison.InvariantCultureIgnoreCase) AndAlso
-                         String.Equals(Strings.Left(y, 7), Mid(y, prx(2).Length - 6, 7), StringComparison.InvariantCultureIgnoreCase)) _
+                         String.Equals(Strings.Left(y, 7), Mid(y, y.Length - 6, 7), StringComparison.InvariantCultureIgnoreCase)) _
                         .Select(Function(x) x).FirstOrDefault
 
                 ' Example: "C:\Data\Statements\Bank\Archive\file.sta" becomes "C:\Data\ ...
@@ -211,6 +216,7 @@ Partial Public Class Form1
             ' The default value of the extension key is the ProgID whose open command is read
             ' next.
             Dim o As String = fileExtensionKey.GetValue("")
+            fileExtensionKey.Close()
 
             exeKey = exeKey.OpenSubKey($"{o}\shell\open\command")
             If IsNothing(exeKey) Then Return String.Empty
@@ -218,6 +224,7 @@ Partial Public Class Form1
             ' The command is split on double quotes. Example: "\"C:\App\app.exe\" \"%1\"" gives an
             ' empty sa(0) and the path in sa(1), which yields "app.exe".
             Dim sa As String() = Split(exeKey.GetValue(Nothing), Chr(34))
+            exeKey.Close()
 
             If sa(0).Trim.Length > 0 Then
                 st = Path.GetFileName(sa(0).Replace("%1", ""))
@@ -305,14 +312,16 @@ Partial Public Class Form1
                 Dim r As New Rectangle(Point.Empty, .Size)
                 Dim sz As SizeF = e.Graphics.MeasureString(String.Format("{0}", .Text.Trim), .Font)
 
-                g.DrawLine(New Pen(Color.SaddleBrown, 1F), New Point(0, 8), New Point(0, .Height + 2))
-                g.DrawLine(New Pen(Color.SaddleBrown, 1F), New Point(0, 8), New Point(6, 8))
-                g.DrawLine(New Pen(Color.SaddleBrown, 1F), New Point(0, .Height - 2), New Point(.Width - 1, .Height - 2))
-                g.DrawLine(New Pen(Color.SaddleBrown, 1F), New Point(.Width - 1, .Height - 3), New Point(.Width - 1, 8))
+                Using pen As New Pen(Color.SaddleBrown, 1F)
+                    g.DrawLine(pen, New Point(0, 8), New Point(0, .Height + 2))
+                    g.DrawLine(pen, New Point(0, 8), New Point(6, 8))
+                    g.DrawLine(pen, New Point(0, .Height - 2), New Point(.Width - 1, .Height - 2))
+                    g.DrawLine(pen, New Point(.Width - 1, .Height - 3), New Point(.Width - 1, 8))
 
-                ' The top edge starts past the caption width plus 5, leaving a gap for the caption
-                ' text.
-                g.DrawLine(New Pen(Color.SaddleBrown, 1F), New Point(CInt(sz.Width) + 5, 8), New Point(.Width - 2, 8))
+                    ' The top edge starts past the caption width plus 5, leaving a gap for the
+                    ' caption text.
+                    g.DrawLine(pen, New Point(CInt(sz.Width) + 5, 8), New Point(.Width - 2, 8))
+                End Using
             End With
         Catch ex As Exception
         End Try
@@ -355,17 +364,17 @@ Partial Public Class Form1
 
         If IsRunningAsUwp() Then
             If Not IsNothing(DownloadsFolderUWP) Then
-                ' This is a prefix match on names without extension, so "stmt.sta" also matches
+                ' Names are compared without extension, so "stmt.sta" matches "stmt.qif" but not
                 ' "stmt2.qif". In this branch the target format is ignored and any matching file
                 ' counts.
-                Return Directory.GetFiles(DownloadsFolderUWP.Path).Where(Function(x) Path.GetFileNameWithoutExtension(x).StartsWith(Path.GetFileNameWithoutExtension(orig))).Select(Function(x) x).ToArray.Count > 0
+                Return Directory.GetFiles(DownloadsFolderUWP.Path).Where(Function(x) Path.GetFileNameWithoutExtension(x).Equals(Path.GetFileNameWithoutExtension(orig))).Select(Function(x) x).ToArray.Count > 0
             Else
                 Return False
             End If
         Else
             ' A target of "ofx" selects the OFX folder and anything else selects the QIF folder.
             ' An empty folder setting makes Directory.GetFiles throw.
-            Return Directory.GetFiles(If(target.Equals("ofx"), My.Settings.OFXuserDir, My.Settings.QIFuserDir)).Where(Function(x) Path.GetFileNameWithoutExtension(x).StartsWith(Path.GetFileNameWithoutExtension(orig))).Select(Function(x) x).ToArray.Count > 0
+            Return Directory.GetFiles(If(target.Equals("ofx"), My.Settings.OFXuserDir, My.Settings.QIFuserDir)).Where(Function(x) Path.GetFileNameWithoutExtension(x).Equals(Path.GetFileNameWithoutExtension(orig))).Select(Function(x) x).ToArray.Count > 0
         End If
 
     End Function

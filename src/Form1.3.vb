@@ -77,55 +77,64 @@ Partial Public Class Form1
             Dim rowfiles = DataGridView1.Rows().Cast(Of Object).Where(Function(z) Not String.IsNullOrEmpty(CType(z, DataGridViewRow).Tag.ToString)).Select(Function(z) CStr(CType(z, DataGridViewRow).Tag)).ToArray
             Dim ImportDirRegex As New Regex("^(?<stmtiming>F|M)(?<creditdebit>C|D)(?<stmdate>\d{6})(?<currency>[\w\s]{3})(?<ammount>\d*[,.]\d{0,2})?")
             For Each scanfile As String In filesdropped
-                ' The extension check is case-sensitive, so ".TXT" or ".STA" files are counted as
-                ' not added.
-                If Not rowfiles.Contains(scanfile) AndAlso {".mt940", ".txt", ".sta"}.Contains(Path.GetExtension(scanfile)) Then
-                    Dim blockcontent = FileParser.GetBlock("4", File.ReadAllText(scanfile))
+                Try
+                    ' The extension check is case-sensitive, so ".TXT" or ".STA" files are counted as
+                    ' not added.
+                    If Not rowfiles.Contains(scanfile) AndAlso {".mt940", ".txt", ".sta"}.Contains(Path.GetExtension(scanfile)) Then
+                        Dim blockcontent = FileParser.GetBlock("4", File.ReadAllText(scanfile))
 
-                    Dim origbal As New List(Of String)
-                    Dim accntnum As New List(Of String)
+                        Dim origbal As New List(Of String)
+                        Dim accntnum As New List(Of String)
 
-                    For Each bl4 In blockcontent
-                        Dim bl4tl = FileParser.Block4ToList(bl4)
-                        If bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":61:")).Select(Function(x) x).ToList.Count > 0 Then
-                            accntnum.Add(bl4tl.Where(Function(x) x.StartsWith(":25:")).Select(Function(x) x.Substring(x.LastIndexOf(":") + 1).Trim).DefaultIfEmpty("888888888").FirstOrDefault)
-                            origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":60")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)
-                            origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":62")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)
-                            origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":64:")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)
-                        End If
-                    Next
-                    If accntnum.Count > 0 Then
-                        DataGridView1.Rows.Add(fLogo, Path.GetFileName(Path.GetFileName(scanfile)), String.Join(" ", origbal.Distinct.ToArray))
-                        DataGridView1.Rows(DataGridView1.Rows.Count - 1).Tag = scanfile.Trim
-                        ' Dropped files are converted at once, without checking whether the output
-                        ' already exists.
-                        FileParser.ProcessFile(New Dictionary(Of String, Object) From {{"fpath", scanfile}}, FXTable.Clone, ProgressFlag)
-                        ' The Contains checks keep a path dropped twice from being counted twice.
-                        If Not goodfiles.Contains(scanfile) Then
-                            goodfiles.Add(scanfile)
+                        For Each bl4 In blockcontent
+                            Dim bl4tl = FileParser.Block4ToList(bl4)
+                            If bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":61:")).Select(Function(x) x).ToList.Count > 0 Then
+                                accntnum.Add(bl4tl.Where(Function(x) x.StartsWith(":25:")).Select(Function(x) x.Substring(x.LastIndexOf(":") + 1).Trim).DefaultIfEmpty("888888888").FirstOrDefault)
+                                origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":60")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)
+                                origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":62")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)
+                                origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":64:")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)
+                            End If
+                        Next
+                        If accntnum.Count > 0 Then
+                            DataGridView1.Rows.Add(fLogo, Path.GetFileName(Path.GetFileName(scanfile)), String.Join(" ", origbal.Distinct.ToArray))
+                            DataGridView1.Rows(DataGridView1.Rows.Count - 1).Tag = scanfile.Trim
+                            ' Dropped files are converted at once, without checking whether the output
+                            ' already exists.
+                            FileParser.ProcessFile(New Dictionary(Of String, Object) From {{"fpath", scanfile}}, FXTable.Clone, ProgressFlag)
+                            ' The Contains checks keep a path dropped twice from being counted twice.
+                            If Not goodfiles.Contains(scanfile) Then
+                                goodfiles.Add(scanfile)
+                            End If
+                        Else
+                            If Not badfiles.Contains(scanfile) Then
+                                badfiles.Add(scanfile)
+                            End If
                         End If
                     Else
+                        Dim blockcontent = FileParser.GetBlock("4", File.ReadAllText(scanfile))
+                        Dim origbal As New List(Of String)
+                        Dim accntnum As New List(Of String)
+                        For Each bl4 In blockcontent
+                            Dim bl4tl = FileParser.Block4ToList(bl4)
+                            If bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":61:")).Select(Function(x) x).ToList.Count > 0 Then
+                                accntnum.Add(bl4tl.Where(Function(x) x.StartsWith(":25:")).Select(Function(x) x.Substring(x.LastIndexOf(":") + 1).Trim).DefaultIfEmpty("888888888").FirstOrDefault)
+                                origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":60")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)
+                                origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":62")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)
+                                origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":64:")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)
+                            End If
+                        Next
                         If Not badfiles.Contains(scanfile) Then
                             badfiles.Add(scanfile)
                         End If
                     End If
-                Else
-                    Dim blockcontent = FileParser.GetBlock("4", File.ReadAllText(scanfile))
-                    Dim origbal As New List(Of String)
-                    Dim accntnum As New List(Of String)
-                    For Each bl4 In blockcontent
-                        Dim bl4tl = FileParser.Block4ToList(bl4)
-                        If bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":61:")).Select(Function(x) x).ToList.Count > 0 Then
-                            accntnum.Add(bl4tl.Where(Function(x) x.StartsWith(":25:")).Select(Function(x) x.Substring(x.LastIndexOf(":") + 1).Trim).DefaultIfEmpty("888888888").FirstOrDefault)
-                            origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":60")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)
-                            origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":62")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)
-                            origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":64:")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)
-                        End If
-                    Next
+                Catch ex As Exception
+                    ' A file that cannot be read, or a folder, is reported and counted as not
+                    ' added, and the other files still go on.
+                    MainLabel.AddItem($"Er5: {Path.GetFileName(scanfile)}: {ex.Message}")
                     If Not badfiles.Contains(scanfile) Then
                         badfiles.Add(scanfile)
                     End If
-                End If
+                End Try
             Next
             MainLabel.AddItem($"{goodfiles.Count} file(s) added, {badfiles.Count} file(s) NOT added.")
         Catch ex As Exception
@@ -157,6 +166,8 @@ Partial Public Class Form1
             sizeInPixels = Convert.ToInt32(graphics.MeasureString(text, font).Width) ' probably not precise
             k = Convert.ToDouble(maxSizeInPixels) / sizeInPixels
         End While
+        graphics.Dispose()
+        label.Dispose()
         Return text
     End Function
     Private Sub BackgroundWorker1_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundWorker1.RunWorkerCompleted
@@ -177,18 +188,17 @@ Partial Public Class Form1
                 ' With SaveBoth, one missing output is enough to convert again; Continue For skips
                 ' the status text for that row.
                 If Not File.Exists(QIFlistButton) OrElse Not File.Exists(OFXlistButton) Then
-                    ' The source path is rebuilt from scanfolder and the listed file name, not
-                    ' from the row Tag, so a dropped file from another folder resolves to a path
-                    ' in scanfolder.
-                    FileParser.ProcessFile(New Dictionary(Of String, Object) From {{"fpath", Path.Combine(My.Settings.scanfolder, row.Cells(1).Value)}}, TempTable, ProgressFlag)
+                    ' The source path is the row Tag, so a dropped file from another folder is
+                    ' read where it lies.
+                    FileParser.ProcessFile(New Dictionary(Of String, Object) From {{"fpath", row.Tag}}, TempTable, ProgressFlag)
                     Continue For
                 End If
             End If
             'SaveFileType
             If My.Settings.SaveFileType.Equals("QIF") AndAlso Not File.Exists(QIFlistButton) Then
-                FileParser.ProcessFile(New Dictionary(Of String, Object) From {{"fpath", Path.Combine(My.Settings.scanfolder, row.Cells(1).Value)}}, TempTable, ProgressFlag)
+                FileParser.ProcessFile(New Dictionary(Of String, Object) From {{"fpath", row.Tag}}, TempTable, ProgressFlag)
             ElseIf My.Settings.SaveFileType.Equals("OFX") AndAlso Not File.Exists(OFXlistButton) Then
-                FileParser.ProcessFile(New Dictionary(Of String, Object) From {{"fpath", Path.Combine(My.Settings.scanfolder, row.Cells(1).Value)}}, TempTable, ProgressFlag)
+                FileParser.ProcessFile(New Dictionary(Of String, Object) From {{"fpath", row.Tag}}, TempTable, ProgressFlag)
             Else
                 ' This status is reached when the needed outputs already exist, or when
                 ' SaveFileType is neither "QIF" nor "OFX".

@@ -11,12 +11,12 @@ Partial Public Class Form1
 
     'Required by the Windows Form Designer
 
-    Private Sub LinkLabel2_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) _
+    Private Async Sub LinkLabel2_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) _
         Handles LinkLabel2.LinkClicked
         If IsRunningAsUwp() Then
             ' Launch the store app to purchase a license.
             Try
-                Task.WhenAll(Task.Run(Async Function() As Task(Of Boolean)
+                Await Task.WhenAll(Task.Run(Async Function() As Task(Of Boolean)
                                           Dim result = Await Windows.System.Launcher.LaunchUriAsync(New _
                                               Uri("ms-windows-store://assoc/?ProductId=YOUR_PRODUCT_ID"))
                                           Return result
@@ -131,6 +131,11 @@ Partial Public Class Form1
     End Sub
 
     Public Sub UpdateCallback(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs)
+        ' A failed or cancelled download is not installed, and the window stays.
+        If e.Cancelled OrElse e.Error IsNot Nothing Then
+            MainLabel.PushLast($"ERR: Update not downloaded. {e.Error?.Message}")
+            Exit Sub
+        End If
         MainLabel.PushLast("Ready to install update ... ")
         updateFlag = True
         Me.Close()

@@ -220,9 +220,9 @@ Cont:
                 If Not IsNothing(reg) Then
                     If reg.GetValueNames.Contains("EnableControlledFolderAccess") Then
                         MessageBox.Show(String.Format("EnableKey: {0}", reg.GetValue("EnableControlledFolderAccess")))
-                        ' Controlled Folder Access counts as on when the policy value is "1" or
-                        ' empty.
-                        access = reg.GetValue("EnableControlledFolderAccess").Equals("1") OrElse String.IsNullOrEmpty(reg.GetValue("EnableControlledFolderAccess"))
+                        ' Controlled Folder Access counts as on when the policy value is 1 (a
+                        ' DWORD, or the text "1") or empty.
+                        access = CStr(reg.GetValue("EnableControlledFolderAccess")).Equals("1") OrElse String.IsNullOrEmpty(reg.GetValue("EnableControlledFolderAccess"))
                         For Each aControlName As String In reg.GetSubKeyNames
                             If aControlName.Equals("ProtectedFolders") AndAlso reg.OpenSubKey(aControlName).GetValueNames.Count > 0 Then
                                 aControlNames = reg.OpenSubKey(aControlName).GetValueNames

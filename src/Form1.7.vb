@@ -21,7 +21,14 @@ Partial Public Class Form1
         DirectCast(ProgressFlag, IProgress(Of Dictionary(Of String, Object))).Report(New Dictionary(Of String, Object) From {{"path", e("path")}, {"Status", $"Writing OFX file {IO.Path.GetFileName(OfxFilename)} ..."}})
         Dim ofx As New OFXClass With {._balancesDict = e("balances"), .TranRows = DirectCast(e("table"), DataTable).Rows.Cast(Of Object).Select(Function(x) DirectCast(x, DataRow)).ToArray}
         Dim root As XElement = Nothing
-        ofx.ofxver = My.Settings.OFXVersion : root = ofx.GetRoot()
+        Try
+            ofx.ofxver = My.Settings.OFXVersion : root = ofx.GetRoot()
+        Catch ex As Exception
+            ' Statements the OFX cannot be made from, such as an account in several currencies
+            ' with no rates in fxData, are reported on their row.
+            DirectCast(ProgressFlag, IProgress(Of Dictionary(Of String, Object))).Report(New Dictionary(Of String, Object) From {{"path", e("path")}, {"done", "ER"}, {"Status", $"Error making OFX file: {ex.Message}"}})
+            Exit Sub
+        End Try
         If My.Settings.OFXVersion.Equals("102") Then
             Try
                 Dim ofxheader = {
@@ -79,15 +86,15 @@ Partial Public Class Form1
                 Try
                     ' A Nothing encoding makes the writer use UTF-8, which matches the declaration
                     ' written next.
-                    Dim writer As New XmlTextWriter(OfxFilename, Nothing)
-                    writer.WriteProcessingInstruction("xml", "version=""1.0"" encoding=""UTF-8""")
-                    writer.WriteRaw(vbCrLf)
-                    writer.WriteProcessingInstruction("OFX", "OFXHEADER=""200"" VERSION=""202"" SECURITY=""NONE"" OLDFILEUID=""NONE"" NEWFILEUID=""NONE""")
-                    writer.WriteRaw(vbCrLf)
-                    ' Indentation is switched on only after the raw header lines, so the header
-                    ' keeps its own line breaks.
-                    writer.Formatting = Formatting.Indented : root.WriteTo(writer)
-                    writer.Close()
+                    Using writer As New XmlTextWriter(OfxFilename, Nothing)
+                        writer.WriteProcessingInstruction("xml", "version=""1.0"" encoding=""UTF-8""")
+                        writer.WriteRaw(vbCrLf)
+                        writer.WriteProcessingInstruction("OFX", "OFXHEADER=""200"" VERSION=""202"" SECURITY=""NONE"" OLDFILEUID=""NONE"" NEWFILEUID=""NONE""")
+                        writer.WriteRaw(vbCrLf)
+                        ' Indentation is switched on only after the raw header lines, so the header
+                        ' keeps its own line breaks.
+                        writer.Formatting = Formatting.Indented : root.WriteTo(writer)
+                    End Using
                     DirectCast(ProgressFlag, IProgress(Of Dictionary(Of String, Object))).Report(New Dictionary(Of String, Object) From {{"path", e("path")}, {"done", "OK"}, {"Status", $"OK. OFX file {IO.Path.GetFileName(OfxFilename)} (v2.02) written."}})
                 Catch ex As Exception
                     DirectCast(ProgressFlag, IProgress(Of Dictionary(Of String, Object))).Report(New Dictionary(Of String, Object) From {{"path", e("path")}, {"done", "ER"}, {"Status", $"Error saving OFX v2.02 file: {ex.Message}"}})

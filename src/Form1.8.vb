@@ -96,12 +96,12 @@ Partial Public Class Form1
                 Dim file As StorageFile = Await Windows.Storage.DownloadsFolder.CreateFileAsync(Path.GetFileName(Path.ChangeExtension(e.Item("path"), "qif")), CreationCollisionOption.GenerateUniqueName)
                 Await FileIO.WriteTextAsync(file, QIFtext.ToString().Trim)
                 CType(ProgressFlag, IProgress(Of Dictionary(Of String, Object))).Report(New Dictionary(Of String, Object) From {{"path", file.Path}, {"orig", Path.GetFileName(e.Item("path"))}, {"done", "OK"}, {"Status", String.Format("OK. QIF file {0} saved.", file.Name)}})
-                If OFXCheck.Enabled AndAlso OFXCheck.Checked Then
-                    Dim outf As StorageFile = Await StorageFile.GetFileFromPathAsync(file.Path)
-                    Await Windows.System.Launcher.LaunchFileAsync(outf)
-                End If
+                ' The saved name may differ from the source name, so the open-file step below
+                ' launches this path.
+                qifPath = file.Path
             Catch ex As Exception
                 CType(ProgressFlag, IProgress(Of Dictionary(Of String, Object))).Report(New Dictionary(Of String, Object) From {{"path", e.Item("path")}, {"done", "ER"}, {"Status", String.Format("Error saving QIF file: {0}", ex.Message)}})
+                Exit Sub
             End Try
         Else
             Try
@@ -109,6 +109,8 @@ Partial Public Class Form1
                 CType(ProgressFlag, IProgress(Of Dictionary(Of String, Object))).Report(New Dictionary(Of String, Object) From {{"path", e.Item("path")}, {"done", "OK"}, {"Status", String.Format("OK. QIF file {0} saved.", Path.GetFileName(qifPath))}})
             Catch ex As Exception
                 CType(ProgressFlag, IProgress(Of Dictionary(Of String, Object))).Report(New Dictionary(Of String, Object) From {{"path", e.Item("path")}, {"done", "ER"}, {"Status", String.Format("Error saving QIF file: {0}", ex.Message)}})
+                ' Leaving here skips the open-file step below, so a failed save is never launched.
+                Exit Sub
             End Try
         End If
         Try

@@ -85,10 +85,10 @@ Partial Public Class Form1
             My.Settings.showtoast = CStr(Date.Today.ToOADate())
         End If
         If String.IsNullOrEmpty(My.Settings.OFXuserDir) OrElse Not Directory.Exists(My.Settings.OFXuserDir) Then
-            My.Settings.OFXuserDir = dummyFile.Path
+            My.Settings.OFXuserDir = Path.GetDirectoryName(dummyFile.Path)
         End If
         If String.IsNullOrEmpty(My.Settings.QIFuserDir) OrElse Not Directory.Exists(My.Settings.QIFuserDir) Then
-            My.Settings.QIFuserDir = dummyFile.Path
+            My.Settings.QIFuserDir = Path.GetDirectoryName(dummyFile.Path)
         End If
         ' Settings are saved before the probe file is deleted, so the chosen paths persist even if
         ' the delete fails.
@@ -126,23 +126,24 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Private Sub LinkLabel5_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel5.LinkClicked, LinkLabel4.LinkClicked
+    Private Async Sub LinkLabel5_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel5.LinkClicked, LinkLabel4.LinkClicked
         Dim lbl As LinkLabel = CType(sender, LinkLabel)
         Try
             ' Only LinkLabel5 selects the OFX folder. Any other sender uses the QIF folder.
             Dim userDir As String = If(lbl.Name.Equals("LinkLabel5"), My.Settings.OFXuserDir, My.Settings.QIFuserDir)
 
             If String.IsNullOrEmpty(userDir) Then
-                'Select default folder.
-                Task.WhenAll({
+                'Select default folder, then open the folder it set.
+                Await Task.WhenAll({
                     Task.Run(Async Function() As Task(Of Boolean)
                                  Await ConfirmSavePath()
                                  Return True
                              End Function)
                         })
+                userDir = If(lbl.Name.Equals("LinkLabel5"), My.Settings.OFXuserDir, My.Settings.QIFuserDir)
             End If
 
-            Task.WhenAll({
+            Await Task.WhenAll({
                 Task.Run(Sub() OFX_Web(userDir))
                     })
         Catch argexc As ArgumentNullException

@@ -297,7 +297,7 @@ Partial Public Class Form1
                 ' the next call.
                 My.Settings.showtoast = CStr(Date.Today.ToOADate)
                 My.Settings.Save()
-            Catch ex As OverflowException
+            Catch ex As Exception
             End Try
         End If
 

@@ -8,7 +8,10 @@ Public Class ConvertTests
 
     <Fact>
     Public Sub ScanListsStatementFilesAndWritesOfx202()
-        Using p = New Program().Open()
+        Using p As New Program()
+            ' A file whose name only begins with a statement's name is not its output.
+            File.WriteAllText(Path.Combine(p.Ofx, "one-account-old.ofx"), "older")
+            p.Open()
             Dim rows = p.Rows()
             Assert.Equal(2, rows.Count)
             Assert.Contains(rows, Function(r) r.StartsWith($"one-account.sta|(1) {D("090531")} {D("090603")}|"))
@@ -30,6 +33,16 @@ Public Class ConvertTests
             Assert.Equal(2, XElement.Parse(p.Out(p.Ofx, "two-accounts.ofx").Split({"?>"}, StringSplitOptions.None).Last()).Descendants("STMTRS").Count)
             Assert.Empty(Directory.GetFiles(p.Qif))
             Assert.True(Ui.Run(Function() p.Form.DataGridView1.Rows(0).DefaultCellStyle.BackColor = Drawing.Color.LightGreen))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AccountInTwoCurrenciesWithoutRatesShowsTheErrorOnItsRow()
+        Using p As New Program(False)
+            File.WriteAllText(Path.Combine(p.Scan, "fx.sta"), File.ReadAllText(Path.Combine(Ui.Samples(), "one-account.sta")) &
+                              $"{{4:{vbCrLf}:20:FX{vbCrLf}:25:123456789{vbCrLf}:28C:42/2{vbCrLf}:60F:C090531USD100,00{vbCrLf}:61:0906010601D5,00NTRFFX-1{vbCrLf}:62F:C090603USD95,00{vbCrLf}-}}")
+            p.Open()
+            Assert.True(Ui.WaitFor(Function() p.Rows().Any(Function(r) r.StartsWith("fx.sta|") AndAlso r.Contains("|Error making OFX file"))), String.Join(" | ", p.Rows()))
         End Using
     End Sub
 
@@ -88,8 +101,9 @@ Public Class ConvertTests
             Dim statement = Path.Combine(p.Root, "dropped.sta"), other = Path.Combine(p.Root, "notes.txt")
             File.Copy(Path.Combine(Ui.Samples(), "one-account.sta"), statement)
             File.WriteAllText(other, "no statement here")
-            Ui.CallPrivate(p.Form, "Form1_DragDrop", p.Form, New DragEventArgs(New DataObject(DataFormats.FileDrop, {statement, other}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy))
-            Assert.True(Ui.WaitFor(Function() p.Lines.Contains("1 file(s) added, 1 file(s) NOT added.")))
+            ' A folder dropped first is counted as not added, and the files after it still go in.
+            Ui.CallPrivate(p.Form, "Form1_DragDrop", p.Form, New DragEventArgs(New DataObject(DataFormats.FileDrop, {p.Ofx, statement, other}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy))
+            Assert.True(Ui.WaitFor(Function() p.Lines.Contains("1 file(s) added, 2 file(s) NOT added.")), String.Join(" | ", p.Lines))
             Assert.Single(p.Rows(), Function(r) r.StartsWith($"dropped.sta|{D("090531")} {D("090603")}|"))
             p.Out(p.Ofx, "dropped.ofx")
         End Using
@@ -110,7 +124,13 @@ Public Class ConvertTests
     <Fact>
     Public Sub WatchedFolderAddsRenamesAndRemovesRows()
         Using p = New Program(False).Open()
+            ' A file made while the scan worker is busy waits for it.
+            Dim busy As New Threading.ManualResetEventSlim()
+            AddHandler p.Form.BackgroundWorker1.DoWork, Sub(s, e) busy.Wait()
+            Ui.Run(Sub() p.Form.BackgroundWorker1.RunWorkerAsync(New String() {}))
             File.Copy(Path.Combine(Ui.Samples(), "one-account.sta"), Path.Combine(p.Scan, "new.sta"))
+            Threading.Thread.Sleep(1500)
+            busy.Set()
             Assert.True(Ui.WaitFor(Function() p.Rows().Any(Function(r) r.StartsWith("new.sta|"))), String.Join(" | ", p.Lines))
             p.Out(p.Ofx, "new.ofx")
             File.Move(Path.Combine(p.Scan, "new.sta"), Path.Combine(p.Scan, "renamed.sta"))

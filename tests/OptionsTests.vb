@@ -66,8 +66,10 @@ Public Class OptionsTests
             Dim qifDefault = Path.Combine(p.Root, "Documents", "QIF Files")
             Assert.True(Ui.WaitFor(Function() Directory.Exists(qifDefault)))
             Assert.Equal(qifDefault, Program.Settings.QIFuserDir)
-            ' Mono 6.8 hands no folder to the desktop's file browser, so the opening is seen failing.
+            ' Mono 6.8 hands no folder to the desktop's file browser, so the opening is seen failing;
+            ' what it was handed is the folder just set, not an empty name.
             Assert.True(Ui.WaitFor(Function() p.Lines.Any(Function(l) l.StartsWith("ERR: "))))
+            Assert.DoesNotContain(p.Lines, Function(l) l.Contains("file name has not been"))
         End Using
     End Sub
 End Class

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports Microsoft.Win32
 Imports MT940Parser
 
 Public Class StartTests
@@ -38,6 +39,27 @@ Public Class StartTests
             Assert.Equal(p.Qif, Program.Settings.QIFuserDir)
             Assert.Contains(Ui.Boxes, Function(b) b.Contains("Folder to save QIF files."))
             Assert.Single(p.Rows())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ControlledFolderAccessAsksAgainForASaveFolderUnderDocuments()
+        Const policy = "SOFTWARE\Policies\Microsoft\Windows Defender\Windows Defender Exploit Guard\Controlled Folder Access"
+        Using p As New Program(False)
+            Dim underDocuments = Path.Combine(p.Root, "Documents", "OFX")
+            Directory.CreateDirectory(underDocuments)
+            Program.Settings.OFXuserDir = underDocuments
+            ' Group policy stores the switch as a DWORD.
+            Registry.LocalMachine.CreateSubKey(policy).SetValue("EnableControlledFolderAccess", 1, RegistryValueKind.DWord)
+            Try
+                Ui.Answer = DialogResult.No
+                p.Open()
+                Assert.Contains(Ui.Boxes, Function(b) b.StartsWith("Location to save OFX files"))
+                Assert.Equal(FileIO.SpecialDirectories.Temp, Program.Settings.OFXuserDir)
+                Assert.Equal(p.Qif, Program.Settings.QIFuserDir)
+            Finally
+                Registry.LocalMachine.DeleteSubKeyTree(policy, False)
+            End Try
         End Using
     End Sub
 

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports Microsoft.Win32
 Imports Windows.Services.Store
 
 ''' <summary>
@@ -30,13 +31,29 @@ Public Class StoreTests
         Using p As New Program()
             Environment.SetEnvironmentVariable("PACKAGE_FULL_NAME", "MT940Parser_2.0.1.0_x64__test")
             StoreContext.SetTestLicense(True, False, Nothing)
+            Program.Settings.SaveFileType = "QIF"
+            Program.Settings.OFXuserDir = String.Empty
+            Registry.ClassesRoot.CreateSubKey(".qif").SetValue("", "Ledger.qif")
+            Registry.ClassesRoot.CreateSubKey("Ledger.qif\shell\open\command").SetValue("", """/opt/ledger/ledger.bin"" ""%1""")
             Try
                 p.Open()
                 Assert.Contains("Product is Licensed in MS Store", p.Lines)
-                Dim qifOrOfx = p.Out(Path.Combine(p.Root, "Downloads"), "two-accounts.ofx")
-                Assert.Contains("<STMTTRN>", qifOrOfx)
-                Assert.Empty(Directory.GetFiles(p.Ofx))
+                Dim downloads = Path.Combine(p.Root, "Downloads")
+                Assert.Contains("!Type:Bank", p.Out(downloads, "two-accounts.qif"))
+                Assert.Empty(Directory.GetFiles(p.Qif))
+                ' An unset save folder becomes the Downloads folder itself.
+                Assert.Equal(downloads, Program.Settings.OFXuserDir)
+
+                ' Notify opens the saved file only, not a namesake in the QIF folder.
+                Ui.Run(Sub() p.Form.OFXCheck.Checked = True)
+                File.Copy(Path.Combine(Ui.Samples(), "one-account.sta"), Path.Combine(p.Scan, "new.sta"))
+                p.Out(downloads, "new.qif")
+                Threading.Thread.Sleep(2000)
+                Assert.Contains(p.Rows(), Function(r) r.StartsWith("new.sta|") AndAlso r.EndsWith("|OK. QIF file new.qif saved."))
+                Assert.DoesNotContain(p.Lines, Function(l) l.StartsWith("Error launching file"))
             Finally
+                Registry.ClassesRoot.DeleteSubKeyTree(".qif", False)
+                Registry.ClassesRoot.DeleteSubKeyTree("Ledger.qif", False)
                 StoreContext.SetTestLicense(False, False, Nothing)
                 Environment.SetEnvironmentVariable("PACKAGE_FULL_NAME", Nothing)
             End Try
