@@ -1,9 +1,7 @@
 Imports System.ComponentModel
 Imports System.IO
-Imports System.Math
 Imports System.Threading
 Imports Microsoft.Win32
-Imports Windows.Storage
 
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form

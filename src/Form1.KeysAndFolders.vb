@@ -1,16 +1,6 @@
 Imports System.IO
-Imports System.Data.OleDb
-Imports System.Security.AccessControl
-Imports Microsoft.Win32
-Imports System.Windows.Forms.ListViewItem
-Imports Windows.Storage.Streams
-Imports Windows.Graphics.Imaging
-Imports Windows.Media.Capture
 Imports Windows.Storage
-Imports Windows.Storage.Pickers
-Imports Windows.UI.Popups
 Imports Windows.System
-Imports System.Web.Script.Serialization
 
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form

@@ -1,14 +1,7 @@
 Imports System.Windows
-Imports Windows.ApplicationModel.Core
 Imports Windows.Storage
-Imports Windows.Foundation
-Imports System.IO
-Imports System.Threading.Tasks
-Imports System.Web.Script.Serialization
 Imports Windows.Services.Store
 Imports Microsoft.Win32
-Imports System.Security
-
 
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form

@@ -1,10 +1,5 @@
-Imports System.ComponentModel
 Imports System.IO
-Imports System.Net.NetworkInformation
-Imports System.Reflection
-Imports System.Security.Permissions
 Imports Microsoft.Win32
-Imports Windows.UI.Popups
 
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form

@@ -1,10 +1,4 @@
-Imports System.Windows.Forms.VisualStyles.VisualStyleElement.Rebar
-Imports Windows.UI.Popups
-Imports Windows.ApplicationModel
 Imports System.Xml
-Imports System.Web.Script.Serialization
-Imports System.IO
-Imports System.Text
 Imports Windows.Storage
 
 Partial Public Class Form1

@@ -1,8 +1,5 @@
 Imports System.Globalization
 Imports System.IO
-Imports System.Resources
-Imports MT940Parser.BankParsers
-Imports MT940Parser.ColorExtensions
 Imports System.Text
 Imports Windows.Storage
 

@@ -1,9 +1,5 @@
 Imports System.IO
-Imports System.Runtime.InteropServices
-Imports System.ComponentModel
 Imports System.Security.Permissions
-Imports System.Security.Principal
-Imports System.Web.Script.Serialization
 
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class Form1

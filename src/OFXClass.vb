@@ -1,8 +1,5 @@
-Imports System.Data
-Imports System.Data.OleDb
 Imports System.Text.RegularExpressions
 Imports System.Web.Script.Serialization
-Imports System.Xml.Linq
 ''' <summary>
 ''' Pairs a balance with the rate used to convert it.
 ''' </summary>
