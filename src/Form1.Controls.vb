@@ -26,13 +26,9 @@ Partial Public Class Form1
                     Me.BackgroundWorker1.RunWorkerAsync(New String() {e.FullPath})
                 Else
 
-                    Dim dt = DataGridView1.Rows.Cast(Of Object).Where(Function(p)
-                                                                           Dim row As DataGridViewRow = DirectCast(p, DataGridViewRow)
-                                                                           ' Rows are matched on the bare file name in column
-                                                                           ' 1. The full path is kept in the row Tag.
-                                                                           Return row.Cells(1).Value.Equals(Path.GetFileName(e.FullPath))
-                                                                       End Function)
-                    Dim rr As DataGridViewRow = dt.Select(Function(x) DirectCast(x, DataGridViewRow)).DefaultIfEmpty(Nothing).FirstOrDefault()
+                    ' Rows are matched on the bare file name in column 1. The full path is kept in
+                    ' the row Tag.
+                    Dim rr As DataGridViewRow = DataGridView1.Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(row) row.Cells(1).Value.Equals(Path.GetFileName(e.FullPath)))
 
                     If Not IsNothing(rr) Then Me.DataGridView1.Rows.Remove(rr)
                 End If
@@ -51,11 +47,7 @@ Partial Public Class Form1
         Try
             Dim ext As String = If(Path.GetExtension(e.FullPath), String.Empty).ToLower
 
-            Dim dt = DataGridView1.Rows.Cast(Of Object).Where(Function(p)
-                                                                   Dim row As DataGridViewRow = DirectCast(p, DataGridViewRow)
-                                                                   Return row.Cells(1).Value.Equals(Path.GetFileName(e.OldFullPath))
-                                                               End Function)
-            Dim rr As DataGridViewRow = dt.Select(Function(x) DirectCast(x, DataGridViewRow)).DefaultIfEmpty(Nothing).FirstOrDefault()
+            Dim rr As DataGridViewRow = DataGridView1.Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(row) row.Cells(1).Value.Equals(Path.GetFileName(e.OldFullPath)))
 
             ' The row keeps its old name when the new name's extension is not watched.
             If Me.FileExtensions.Any(Function(p) String.Equals(p, ext)) AndAlso Not IsNothing(rr) Then rr.Cells(1).Value = Path.GetFileName(e.FullPath)
@@ -84,11 +76,11 @@ Partial Public Class Form1
                 Dim prx = Lbl.Text.Split(Path.DirectorySeparatorChar)
                 If prx.Count < 3 Then Exit Sub
 
-                Dim v = prx.Where(Function(y) y.Trim.Length > 0).Select(Function(x) x).ToArray _
+                Dim v = prx.Where(Function(y) y.Trim.Length > 0).ToArray _
                         .Where(Function(y) y.Length > 7 AndAlso
                          String.Equals(Strings.Left(y, 3), "Win", StringComparison.InvariantCultureIgnoreCase) AndAlso
                          String.Equals(Strings.Left(y, 7), Mid(y, y.Length - 6, 7), StringComparison.InvariantCultureIgnoreCase)) _
-                        .Select(Function(x) x).FirstOrDefault
+                        .FirstOrDefault
 
                 ' Example: "C:\Data\Statements\Bank\Archive\file.sta" becomes "C:\Data\ ...
                 ' \file.sta". Replace swaps every occurrence of the matched segment.
@@ -308,7 +300,7 @@ Partial Public Class Form1
             Dim g = e.Graphics
             With DirectCast(sender, GroupBox)
                 Dim r As New Rectangle(Point.Empty, .Size)
-                Dim sz As SizeF = e.Graphics.MeasureString(String.Format("{0}", .Text.Trim), .Font)
+                Dim sz As SizeF = e.Graphics.MeasureString(.Text.Trim, .Font)
 
                 Using pen As New Pen(Color.SaddleBrown, 1F)
                     g.DrawLine(pen, New Point(0, 8), New Point(0, .Height + 2))
@@ -365,14 +357,14 @@ Partial Public Class Form1
                 ' Names are compared without extension, so "stmt.sta" matches "stmt.qif" but not
                 ' "stmt2.qif". In this branch the target format is ignored and any matching file
                 ' counts.
-                Return Directory.GetFiles(DownloadsFolderUWP.Path).Where(Function(x) Path.GetFileNameWithoutExtension(x).Equals(Path.GetFileNameWithoutExtension(orig))).Select(Function(x) x).ToArray.Count > 0
+                Return Directory.GetFiles(DownloadsFolderUWP.Path).Where(Function(x) Path.GetFileNameWithoutExtension(x).Equals(Path.GetFileNameWithoutExtension(orig))).ToArray.Count > 0
             Else
                 Return False
             End If
         Else
             ' A target of "ofx" selects the OFX folder and anything else selects the QIF folder.
             ' An empty folder setting makes Directory.GetFiles throw.
-            Return Directory.GetFiles(If(target.Equals("ofx"), My.Settings.OFXuserDir, My.Settings.QIFuserDir)).Where(Function(x) Path.GetFileNameWithoutExtension(x).Equals(Path.GetFileNameWithoutExtension(orig))).Select(Function(x) x).ToArray.Count > 0
+            Return Directory.GetFiles(If(target.Equals("ofx"), My.Settings.OFXuserDir, My.Settings.QIFuserDir)).Where(Function(x) Path.GetFileNameWithoutExtension(x).Equals(Path.GetFileNameWithoutExtension(orig))).ToArray.Count > 0
         End If
 
     End Function
@@ -389,15 +381,9 @@ Partial Public Class Form1
         ' "orig" is preferred as the grid key over the file name of "path".
         strOFX = If(e.ContainsKey("orig"), CStr(e("orig")), Path.GetFileName(CStr(e("path")))).Trim
 
-        Dim dt = Me.DataGridView1.Rows.Cast(Of Object) _
-                .Where(Function(x)
-                           Dim dr As DataGridViewRow = DirectCast(x, DataGridViewRow)
-                           Return dr.Cells(1).Value.Trim.Equals(strOFX.Trim)
-                       End Function)
-
         ' A row named strOFX must already be in the grid, because rr is used below without a null
         ' check.
-        Dim rr As DataGridViewRow = dt.Select(Function(a) DirectCast(a, DataGridViewRow)).FirstOrDefault()
+        Dim rr As DataGridViewRow = Me.DataGridView1.Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(dr) dr.Cells(1).Value.Trim.Equals(strOFX.Trim))
         If e.ContainsKey("Status") Then rr.Cells("Status").Value = e("Status")
 
         ' Keys are tested in the order balances, done, err, so a message carrying several keys

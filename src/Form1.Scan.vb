@@ -24,7 +24,6 @@ Partial Public Class Form1
     Private Sub BackgroundWorker1_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) _
  Handles BackgroundWorker1.DoWork
         Dim filecount As Integer = 0
-        Dim ImportDirRegex As New Regex("^(?<stmtiming>F|M)(?<creditdebit>C|D)(?<stmdate>\d{6})(?<currency>[\w\s]{3})(?<ammount>\d*[,.]\d{0,2})?")
         For Each scanfile As String In DirectCast(e.Argument, String())
             Dim blockcontent = FileParser.GetBlock("4", File.ReadAllText(scanfile))
             Dim origbal As New List(Of String)
@@ -33,7 +32,7 @@ Partial Public Class Form1
                 Dim bl4tl = FileParser.Block4ToList(bl4)
                 ' Only blocks with at least one :61: line are counted, so filecount counts
                 ' statements, not files.
-                If bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":61:")).Select(Function(x) x).ToList.Count > 0 Then
+                If bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":61:")).ToList.Count > 0 Then
                     ' When a statement has no :25: line, "888888888" stands in as its account
                     ' number.
                     accntnum.Add(bl4tl.Where(Function(x) x.StartsWith(":25:")).Select(Function(x) x.Substring(x.LastIndexOf(":") + 1).Trim).DefaultIfEmpty("888888888").FirstOrDefault)
@@ -73,8 +72,7 @@ Partial Public Class Form1
             Dim filesdropped As String() = CType(e.Data.GetData(DataFormats.FileDrop), String())
             Dim goodfiles As New List(Of String)
             Dim badfiles As New List(Of String)
-            Dim rowfiles = DataGridView1.Rows().Cast(Of Object).Where(Function(z) Not String.IsNullOrEmpty(CType(z, DataGridViewRow).Tag.ToString)).Select(Function(z) CStr(CType(z, DataGridViewRow).Tag)).ToArray
-            Dim ImportDirRegex As New Regex("^(?<stmtiming>F|M)(?<creditdebit>C|D)(?<stmdate>\d{6})(?<currency>[\w\s]{3})(?<ammount>\d*[,.]\d{0,2})?")
+            Dim rowfiles = DataGridView1.Rows.Cast(Of DataGridViewRow).Where(Function(z) Not String.IsNullOrEmpty(z.Tag.ToString)).Select(Function(z) CStr(z.Tag)).ToArray
             For Each scanfile As String In filesdropped
                 Try
                     ' The extension check is case-sensitive, so ".TXT" or ".STA" files are counted as
@@ -87,7 +85,7 @@ Partial Public Class Form1
 
                         For Each bl4 In blockcontent
                             Dim bl4tl = FileParser.Block4ToList(bl4)
-                            If bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":61:")).Select(Function(x) x).ToList.Count > 0 Then
+                            If bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":61:")).ToList.Count > 0 Then
                                 accntnum.Add(bl4tl.Where(Function(x) x.StartsWith(":25:")).Select(Function(x) x.Substring(x.LastIndexOf(":") + 1).Trim).DefaultIfEmpty("888888888").FirstOrDefault)
                                 origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":60")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)
                                 origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":62")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)
@@ -95,7 +93,7 @@ Partial Public Class Form1
                             End If
                         Next
                         If accntnum.Count > 0 Then
-                            DataGridView1.Rows.Add(fLogo, Path.GetFileName(Path.GetFileName(scanfile)), String.Join(" ", origbal.Distinct.ToArray))
+                            DataGridView1.Rows.Add(fLogo, Path.GetFileName(scanfile), String.Join(" ", origbal.Distinct.ToArray))
                             DataGridView1.Rows(DataGridView1.Rows.Count - 1).Tag = scanfile.Trim
                             ' Dropped files are converted at once, without checking whether the output
                             ' already exists.
@@ -115,7 +113,7 @@ Partial Public Class Form1
                         Dim accntnum As New List(Of String)
                         For Each bl4 In blockcontent
                             Dim bl4tl = FileParser.Block4ToList(bl4)
-                            If bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":61:")).Select(Function(x) x).ToList.Count > 0 Then
+                            If bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":61:")).ToList.Count > 0 Then
                                 accntnum.Add(bl4tl.Where(Function(x) x.StartsWith(":25:")).Select(Function(x) x.Substring(x.LastIndexOf(":") + 1).Trim).DefaultIfEmpty("888888888").FirstOrDefault)
                                 origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":60")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)
                                 origbal.AddRange(bl4tl.Where(Function(x) x.ToString.Trim.StartsWith(":62")).Select(Function(x) FormatDates(Date.ParseExact(x.Substring(x.IndexOf(":"c, 1) + 2, 6), "yyMMdd", Nothing).ToString)).ToArray)

@@ -99,14 +99,10 @@ Partial Public Class Form1
                             Exit For
                         End If
                     Next
-                    downloadPath = Nothing
-                    e = Nothing
 
                 Catch ex As Exception
                     MessageBox.Show(ex.Message, "Error fetching update.", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Exit Sub
-                Finally
-                    ServerName = Nothing
                 End Try
             End Using
         Else
@@ -116,7 +112,6 @@ Partial Public Class Form1
     End Sub
 
     Private Function GetDownloadsFolder() As String
-        GetDownloadsFolder = String.Empty
         GetDownloadsFolder = System.Environment.ExpandEnvironmentVariables("%USERPROFILE%\Downloads")
         If Not Directory.Exists(GetDownloadsFolder) Then Return My.Application.Info.DirectoryPath
     End Function

@@ -13,7 +13,7 @@ Partial Public Class Form1
         ' "<OFXuserDir>\stmt.ofx". The packaged branches replace it with the Downloads path.
         Dim OfxFilename = IO.Path.Combine(My.Settings.OFXuserDir, IO.Path.GetFileName(IO.Path.ChangeExtension(e("path"), "ofx")))
         DirectCast(ProgressFlag, IProgress(Of Dictionary(Of String, Object))).Report(New Dictionary(Of String, Object) From {{"path", e("path")}, {"Status", $"Writing OFX file {IO.Path.GetFileName(OfxFilename)} ..."}})
-        Dim ofx As New OFXClass With {._balancesDict = e("balances"), .TranRows = DirectCast(e("table"), DataTable).Rows.Cast(Of Object).Select(Function(x) DirectCast(x, DataRow)).ToArray}
+        Dim ofx As New OFXClass With {._balancesDict = e("balances"), .TranRows = DirectCast(e("table"), DataTable).Rows.Cast(Of DataRow).ToArray}
         Dim root As XElement = Nothing
         Try
             ofx.ofxver = My.Settings.OFXVersion : root = ofx.GetRoot()
@@ -109,8 +109,6 @@ Partial Public Class Form1
         Catch te As Exception
             ' A launch failure is shown on the label, and the file already written is kept.
             MainLabel.PushLast($"Error launching file: {te.Message}")
-        Finally
-            root = Nothing
         End Try
     End Sub
 

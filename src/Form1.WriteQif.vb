@@ -31,7 +31,7 @@ Partial Public Class Form1
             QIFtext.Append("TBank" & Environment.NewLine)
             QIFtext.Append("^" & Environment.NewLine)
             QIFtext.Append("!Type:Bank" & Environment.NewLine)
-            Dim Rows As DataRow() = (CType(e.Item("table"), DataTable).Rows.Cast(Of Object)().Where(Function(R) R.Item("Account").Equals(account))).Select(Function(x) CType(x, DataRow)).ToArray()
+            Dim Rows As DataRow() = CType(e.Item("table"), DataTable).Rows.Cast(Of DataRow)().Where(Function(R) R.Item("Account").Equals(account)).ToArray()
             For Each Transaction As DataRow In Rows
                 ' flit holds the FITIDs already written as split lines, so any row sharing a Reference
                 ' with an earlier transaction is skipped rather than written twice.
@@ -58,7 +58,7 @@ Partial Public Class Form1
                     QIFtext.Append("T" & CDbl(amt).ToString("n2") & Environment.NewLine)
                     ' The group includes the transaction itself, so every written transaction gets
                     ' at least one S/$ split pair.
-                    SplitRows = Rows.Where(Function(x) x.Item("Reference").Equals(Transaction.Item("Reference"))).Select(Function(x) x).ToList()
+                    SplitRows = Rows.Where(Function(x) x.Item("Reference").Equals(Transaction.Item("Reference"))).ToList()
                     If Not IsNothing(SplitRows) Then
                         For Each Split As DataRow In SplitRows
                             If IsDBNull(Split.Item("Payee")) Then

@@ -224,7 +224,7 @@ Partial Public Class Form1
             Dim versionMinor As Integer = System.Environment.OSVersion.Version.Minor
             ' Major and minor are folded into one number, e.g. 6.1 gives 6 + 1/10 = 6.1 (Windows
             ' 7), and 6.2 gives 6.2, which is above the limit.
-            Dim version As Double = versionMajor + (CType(versionMinor, Double) / 10)
+            Dim version As Double = versionMajor + (versionMinor / 10)
             Return version <= 6.1
         End Get
     End Property
@@ -242,8 +242,7 @@ Partial Public Class Form1
             ' Any result other than the no-package code counts as packaged, including the
             ' buffer-too-small error that the zero-length buffer is expected to cause. Only the
             ' return code is used, never the name.
-            Dim isUwp As Boolean = (result <> 15700) 'APPMODEL_ERROR_NO_PACKAGE
-            Return isUwp
+            Return result <> 15700 'APPMODEL_ERROR_NO_PACKAGE
 
         End If
 

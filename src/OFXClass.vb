@@ -157,7 +157,7 @@ Public Class OFXClass
                                         New XElement("DTSTART", FormatDates(_balancesDict(i)(Currency)(2))),
                                         New XElement("DTEND", FormatDates(_balancesDict(i)(Currency)(0)))
                                       )
-            For Each row As DataRow In TranRows.Where(Function(x) CStr(x("Account")).Trim().Equals(i)).Select(Function(x) x).ToArray()
+            For Each row As DataRow In TranRows.Where(Function(x) CStr(x("Account")).Trim().Equals(i)).ToArray()
                 up.Add(TransactionTag(row, Currency))
             Next
             LEDGERBAL = New XElement("LEDGERBAL")
@@ -167,7 +167,7 @@ Public Class OFXClass
             ' at 1 gives 160.
             If _balancesDict(i).Keys.Count > 1 Then
                 Dim TotalCashUSD As Decimal = 0
-                Dim fxData As Dictionary(Of String, Object) = JSer.Deserialize(My.Settings.fxData, (New Object).GetType)
+                Dim fxData As Dictionary(Of String, Object) = JSer.Deserialize(My.Settings.fxData, GetType(Object))
                 BALLIST = New XElement("BALLIST")
                 For Each item As String In _balancesDict(i).Keys
 
@@ -200,7 +200,7 @@ Public Class OFXClass
                                           BANKACCTFROM,
                                           up,
                                           LEDGERBAL,
-                                         If(IsNothing(BALLIST), Nothing, BALLIST)
+                                         BALLIST
                                          )
                      )
             )
@@ -243,7 +243,7 @@ Public Class OFXClass
     End Function
     Dim rates As List(Of CURrateBorse)
     Private Function CurrencyTag(row As DataRow, primarycurrency As String) As XElement
-        Dim fxData As Dictionary(Of String, Object) = JSer.Deserialize(My.Settings.fxData, (New Object).GetType)
+        Dim fxData As Dictionary(Of String, Object) = JSer.Deserialize(My.Settings.fxData, GetType(Object))
         ' Rates are keyed by account, then currency, as for the balances. A missing account or row
         ' currency falls back to a rate of "1".
         Dim account As String = CStr(row("Account")).Trim()
