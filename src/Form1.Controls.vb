@@ -294,7 +294,7 @@ Partial Public Class Form1
 #End Region
 
 
-    Private Sub GroupBox1_Paint(sender As Object, e As PaintEventArgs) Handles GroupBox2.Paint, GroupBox1.Paint
+    Private Sub GroupBox_Paint(sender As Object, e As PaintEventArgs) Handles GroupBox2.Paint, GroupBox1.Paint
 
         Try
             Dim g = e.Graphics
@@ -371,7 +371,7 @@ Partial Public Class Form1
 #End Region
 
     Private Sub ClassProgressHandler(sender As Object, e As Dictionary(Of String, Object)) Handles ProgressFlag.ProgressChanged
-        Dim strOFX As String
+        Dim fileName As String
 
         If Not e.ContainsKey("path") OrElse String.IsNullOrEmpty(e("path")) Then
             Me.MainLabel.AddItem(If(e.ContainsKey("main"), e("main"), "Error: No returned path."))
@@ -379,11 +379,11 @@ Partial Public Class Form1
         End If
 
         ' "orig" is preferred as the grid key over the file name of "path".
-        strOFX = If(e.ContainsKey("orig"), CStr(e("orig")), Path.GetFileName(CStr(e("path")))).Trim
+        fileName = If(e.ContainsKey("orig"), CStr(e("orig")), Path.GetFileName(CStr(e("path")))).Trim
 
-        ' A row named strOFX must already be in the grid, because rr is used below without a null
+        ' A row named fileName must already be in the grid, because rr is used below without a null
         ' check.
-        Dim rr As DataGridViewRow = Me.DataGridView1.Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(dr) dr.Cells(1).Value.Trim.Equals(strOFX.Trim))
+        Dim rr As DataGridViewRow = Me.DataGridView1.Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(dr) dr.Cells(1).Value.Trim.Equals(fileName.Trim))
         If e.ContainsKey("Status") Then rr.Cells("Status").Value = e("Status")
 
         ' Keys are tested in the order balances, done, err, so a message carrying several keys
@@ -396,13 +396,13 @@ Partial Public Class Form1
 
                 ' An existing output is never overwritten. Only the status text in column 3
                 ' changes.
-                If Me.TargetExists(strOFX, "ofx") Then
+                If Me.TargetExists(fileName, "ofx") Then
                     rr.Cells(3).Value = "OK. OFX File exists."
                 Else
                     Me.WriteOFXAsync(e)
                 End If
 
-                If Me.TargetExists(strOFX, "qif") Then
+                If Me.TargetExists(fileName, "qif") Then
                     rr.Cells(3).Value = "OK. QIF file exists."
                 Else
                     Me.WriteQIF(e)
@@ -410,7 +410,7 @@ Partial Public Class Form1
             Else
 
                 If My.Settings.SaveFileType.Equals("OFX") Then
-                    If Not Me.TargetExists(strOFX, "ofx") Then
+                    If Not Me.TargetExists(fileName, "ofx") Then
                         Me.WriteOFXAsync(e)
                     Else
                         rr.Cells(3).Value = "OK. OFX File exists."
@@ -418,7 +418,7 @@ Partial Public Class Form1
                 End If
 
                 If My.Settings.SaveFileType.Equals("QIF") Then
-                    If Not Me.TargetExists(strOFX, "qif") Then
+                    If Not Me.TargetExists(fileName, "qif") Then
                         Me.WriteQIF(e)
                     Else
                         rr.Cells(3).Value = "OK. QIF file exists."

@@ -23,12 +23,12 @@ Partial Public Class Form1
                         ' A throwaway file is created only to learn the real path of this app's
                         ' Downloads folder. GenerateUniqueName keeps it from clashing with an
                         ' existing file.
-                        Dim sFile1 As StorageFile = Await DownloadsFolder.CreateFileAsync("dummy.pkt", CreationCollisionOption.GenerateUniqueName)
-                        If Directory.Exists(Path.GetDirectoryName(sFile1.Path)) Then
-                            DownloadsFolderUWP = Await StorageFolder.GetFolderFromPathAsync(Path.GetDirectoryName(sFile1.Path))
+                        Dim probe As StorageFile = Await DownloadsFolder.CreateFileAsync("dummy.pkt", CreationCollisionOption.GenerateUniqueName)
+                        If Directory.Exists(Path.GetDirectoryName(probe.Path)) Then
+                            DownloadsFolderUWP = Await StorageFolder.GetFolderFromPathAsync(Path.GetDirectoryName(probe.Path))
                         End If
                         ' The probe file is removed at once, whether or not the folder was found.
-                        Await sFile1.DeleteAsync(StorageDeleteOption.PermanentDelete)
+                        Await probe.DeleteAsync(StorageDeleteOption.PermanentDelete)
                         Await ConfirmSavePath()
                         Button2.Enabled = True
                         LinkLabel1.Enabled = True
@@ -89,12 +89,12 @@ Partial Public Class Form1
 
     Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
         If IsRunningAsUwp() Then
-            Dim UWP_Runner = Task.Run(Async Function()
+            Dim pickerTask = Task.Run(Async Function()
                                           Await Task.WhenAll(New Task() {UWP_Picker()})
                                       End Function)
             ' Blocks until the picker finishes, so scanfolder is read below only after it has been
             ' updated.
-            Task.WaitAll(New Task() {UWP_Runner})
+            Task.WaitAll(New Task() {pickerTask})
 
             DataGridView1.Rows.Clear()
             LinkLabel1.Text = My.Settings.scanfolder
@@ -116,7 +116,7 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Private Async Sub LinkLabel5_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel5.LinkClicked, LinkLabel4.LinkClicked
+    Private Async Sub SaveFolderLink_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel5.LinkClicked, LinkLabel4.LinkClicked
         Dim lbl As LinkLabel = CType(sender, LinkLabel)
         Try
             ' Only LinkLabel5 selects the OFX folder. Any other sender uses the QIF folder.
@@ -134,7 +134,7 @@ Partial Public Class Form1
             End If
 
             Await Task.WhenAll({
-                Task.Run(Sub() OFX_Web(userDir))
+                Task.Run(Sub() OpenFolder(userDir))
                     })
         Catch argexc As ArgumentNullException
             MainLabel.PushLast($"ERR: {argexc.Message}")
@@ -146,7 +146,7 @@ Partial Public Class Form1
     ''' <summary>
     ''' Opens a save folder in the desktop's file browser, as LinkLabel1 opens the scan folder.
     ''' </summary>
-    Private Sub OFX_Web(userDir As String)
+    Private Sub OpenFolder(userDir As String)
         Try
             Process.Start(userDir)
         Catch ex As Exception

@@ -179,12 +179,12 @@ Partial Public Class Form1
             Dim TempTable = FXTable.Clone
             ' GetFileName drops the scanfolder part, so only the listed name with a .qif extension
             ' is joined to the QIF folder.
-            Dim QIFlistButton As String = Path.Combine(My.Settings.QIFuserDir, Path.GetFileName(Path.ChangeExtension(Path.Combine(My.Settings.scanfolder, row.Cells(1).Value), "qif")))
-            Dim OFXlistButton As String = Path.Combine(My.Settings.OFXuserDir, Path.GetFileName(Path.ChangeExtension(Path.Combine(My.Settings.scanfolder, row.Cells(1).Value), "ofx")))
+            Dim qifFile As String = Path.Combine(My.Settings.QIFuserDir, Path.GetFileName(Path.ChangeExtension(Path.Combine(My.Settings.scanfolder, row.Cells(1).Value), "qif")))
+            Dim ofxFile As String = Path.Combine(My.Settings.OFXuserDir, Path.GetFileName(Path.ChangeExtension(Path.Combine(My.Settings.scanfolder, row.Cells(1).Value), "ofx")))
             If My.Settings.SaveBoth Then
                 ' With SaveBoth, one missing output is enough to convert again; Continue For skips
                 ' the status text for that row.
-                If Not File.Exists(QIFlistButton) OrElse Not File.Exists(OFXlistButton) Then
+                If Not File.Exists(qifFile) OrElse Not File.Exists(ofxFile) Then
                     ' The source path is the row Tag, so a dropped file from another folder is
                     ' read where it lies.
                     FileParser.ProcessFile(New Dictionary(Of String, Object) From {{"fpath", row.Tag}}, TempTable, ProgressFlag)
@@ -192,14 +192,14 @@ Partial Public Class Form1
                 End If
             End If
             'SaveFileType
-            If My.Settings.SaveFileType.Equals("QIF") AndAlso Not File.Exists(QIFlistButton) Then
+            If My.Settings.SaveFileType.Equals("QIF") AndAlso Not File.Exists(qifFile) Then
                 FileParser.ProcessFile(New Dictionary(Of String, Object) From {{"fpath", row.Tag}}, TempTable, ProgressFlag)
-            ElseIf My.Settings.SaveFileType.Equals("OFX") AndAlso Not File.Exists(OFXlistButton) Then
+            ElseIf My.Settings.SaveFileType.Equals("OFX") AndAlso Not File.Exists(ofxFile) Then
                 FileParser.ProcessFile(New Dictionary(Of String, Object) From {{"fpath", row.Tag}}, TempTable, ProgressFlag)
             Else
                 ' This status is reached when the needed outputs already exist, or when
                 ' SaveFileType is neither "QIF" nor "OFX".
-                row.Cells(3).Value = $"{If(My.Settings.SaveBoth, "OFX and QIF files exist.", If(My.Settings.SaveFileType.Equals("QIF"), "QIF", "OFX") & " file exists @ " & File.GetLastWriteTime(If(My.Settings.SaveFileType.Equals("QIF"), QIFlistButton, OFXlistButton)))}"
+                row.Cells(3).Value = $"{If(My.Settings.SaveBoth, "OFX and QIF files exist.", If(My.Settings.SaveFileType.Equals("QIF"), "QIF", "OFX") & " file exists @ " & File.GetLastWriteTime(If(My.Settings.SaveFileType.Equals("QIF"), qifFile, ofxFile)))}"
             End If
         Next
     End Sub

@@ -39,8 +39,8 @@ Partial Public Class Form1
 
     Private Sub FetchUpdate()
         Dim ServerName As String
-        Dim e As Byte()
-        Dim vBuf As Version
+        Dim versions As Byte()
+        Dim latest As Version
         Dim downloadPath As String
 
         'Can't update windows store app.
@@ -63,12 +63,12 @@ Partial Public Class Form1
                     MainLabel.AddItem("Checking for updates ... ")
                     downloadPath = GetDownloadsFolder()
 
-                    e = s.DownloadData(New Uri($"https://{ServerName}/Downloads/Versions.txt?q={DateTime.Now.ToOADate()}"))
-                    For Each line As String In System.Text.Encoding.ASCII.GetString(e).Split(ControlChars.Lf)
+                    versions = s.DownloadData(New Uri($"https://{ServerName}/Downloads/Versions.txt?q={DateTime.Now.ToOADate()}"))
+                    For Each line As String In System.Text.Encoding.ASCII.GetString(versions).Split(ControlChars.Lf)
                         'galriNor MT940 to OFX Converter,2.0.1.0,13 March 2013
                         If line.StartsWith("galriNor MT940") Then
-                            vBuf = New Version(line.Split(","c)(1).Trim())
-                            If vBuf > My.Application.Info.Version Then
+                            latest = New Version(line.Split(","c)(1).Trim())
+                            If latest > My.Application.Info.Version Then
                                 MainLabel.AddItem("Update available.")
                                 If MessageBox.Show(
                                         "An update is available for galriNor MT940 to QIF and OFX Converter." & ControlChars.Cr &
@@ -92,7 +92,7 @@ Partial Public Class Form1
                                 Else
                                     MainLabel.AddItem("Not updated. F12 for manual update.")
                                 End If
-                            ElseIf vBuf <= My.Application.Info.Version Then
+                            ElseIf latest <= My.Application.Info.Version Then
                                 MainLabel.AddItem("No updates available.")
                             End If
 

@@ -62,7 +62,7 @@ Partial Public Class Form1
             If IsRunningAsUwp() Then
                 Try
                     Dim file = Await DownloadsFolder.CreateFileAsync(IO.Path.GetFileName(IO.Path.ChangeExtension(e("path"), "ofx")), Windows.Storage.CreationCollisionOption.GenerateUniqueName)
-                    Using strim = Await file.OpenAsync(FileAccessMode.ReadWrite), writer As XmlWriter = XmlWriter.Create(strim.AsStreamForWrite(), New XmlWriterSettings() With {.Async = True, .Indent = True})
+                    Using stream = Await file.OpenAsync(FileAccessMode.ReadWrite), writer As XmlWriter = XmlWriter.Create(stream.AsStreamForWrite(), New XmlWriterSettings() With {.Async = True, .Indent = True})
                         writer.WriteProcessingInstruction("xml", "version=""1.0"" encoding=""UTF-8""")
                         writer.WriteRaw(vbCrLf)
                         writer.WriteProcessingInstruction("OFX", "OFXHEADER=""200"" VERSION=""202"" SECURITY=""NONE"" OLDFILEUID=""NONE"" NEWFILEUID=""NONE""")

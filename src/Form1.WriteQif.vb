@@ -13,29 +13,29 @@ Partial Public Class Form1
     Private Async Sub WriteQIF(e As Dictionary(Of String, Object))
         Dim qifPath = Path.Combine(My.Settings.QIFuserDir, Path.GetFileName(Path.ChangeExtension(e.Item("path"), "qif")))
         CType(ProgressFlag, IProgress(Of Dictionary(Of String, Object))).Report(New Dictionary(Of String, Object) From {{"path", e.Item("path")}, {"Status", String.Format("Writing QIF file {0} ...", Path.GetFileName(qifPath))}})
-        Dim TRNS As Dictionary(Of String, Dictionary(Of String, List(Of Object)))
-        TRNS = e.Item("balances")
+        Dim balances As Dictionary(Of String, Dictionary(Of String, List(Of Object)))
+        balances = e.Item("balances")
         Dim QIFtext As New StringBuilder
-        Dim flit As New List(Of String)
+        Dim writtenIds As New List(Of String)
         Dim SplitRows As List(Of DataRow) = Nothing
 
-        For Each account As String In TRNS.Keys.ToArray
+        For Each account As String In balances.Keys.ToArray
             QIFtext.Append("!Account" & Environment.NewLine)
             QIFtext.Append("N" & account & Environment.NewLine)
             If My.Settings.QIFBalances Then
                 ' The opening balance comes from the account's first balance entry: item 0 is its
                 ' date and item 1 its amount.
-                QIFtext.Append("/" & FormatDates(TRNS(account)(TRNS(account).Keys.First).Item(0)) & Environment.NewLine)
-                QIFtext.Append("$" & CDbl(TRNS(account)(TRNS(account).Keys.First).Item(1)) & Environment.NewLine)
+                QIFtext.Append("/" & FormatDates(balances(account)(balances(account).Keys.First).Item(0)) & Environment.NewLine)
+                QIFtext.Append("$" & CDbl(balances(account)(balances(account).Keys.First).Item(1)) & Environment.NewLine)
             End If
             QIFtext.Append("TBank" & Environment.NewLine)
             QIFtext.Append("^" & Environment.NewLine)
             QIFtext.Append("!Type:Bank" & Environment.NewLine)
             Dim Rows As DataRow() = CType(e.Item("table"), DataTable).Rows.Cast(Of DataRow)().Where(Function(R) R.Item("Account").Equals(account)).ToArray()
             For Each Transaction As DataRow In Rows
-                ' flit holds the FITIDs already written as split lines, so any row sharing a Reference
-                ' with an earlier transaction is skipped rather than written twice.
-                If Not flit.Contains(Transaction.Item("FITID")) Then
+                ' writtenIds holds the FITIDs already written as split lines, so any row sharing a
+                ' Reference with an earlier transaction is skipped rather than written twice.
+                If Not writtenIds.Contains(Transaction.Item("FITID")) Then
                     QIFtext.Append("D" & CDate(Transaction.Item("Date")).ToString("d", CultureInfo.CurrentUICulture) & Environment.NewLine)
                     If CStr(Transaction.Item("TRNTYPE")) = "CHECK" Then
                         If Not IsDBNull(Transaction.Item("Reference")) Then
@@ -60,19 +60,19 @@ Partial Public Class Form1
                     ' at least one S/$ split pair.
                     SplitRows = Rows.Where(Function(x) x.Item("Reference").Equals(Transaction.Item("Reference"))).ToList()
                     If Not IsNothing(SplitRows) Then
-                        For Each Split As DataRow In SplitRows
-                            If IsDBNull(Split.Item("Payee")) Then
+                        For Each splitRow As DataRow In SplitRows
+                            If IsDBNull(splitRow.Item("Payee")) Then
                                 ' Without a payee or memo, the split is labelled by its zero-based
                                 ' position in the group, such as "Split 0".
-                                QIFtext.Append("S" & If(IsDBNull(Split.Item("Memo")), "Split " & Array.IndexOf(SplitRows.ToArray, Split), Split.Item("Memo")) & Environment.NewLine)
+                                QIFtext.Append("S" & If(IsDBNull(splitRow.Item("Memo")), "Split " & Array.IndexOf(SplitRows.ToArray, splitRow), splitRow.Item("Memo")) & Environment.NewLine)
                             Else
-                                QIFtext.Append("S" & Split.Item("Payee") & Environment.NewLine)
+                                QIFtext.Append("S" & splitRow.Item("Payee") & Environment.NewLine)
                             End If
-                            amt = CDbl(Split.Item("Amount")).ToString()
+                            amt = CDbl(splitRow.Item("Amount")).ToString()
                             QIFtext.Append("$" & CDbl(amt).ToString("n2") & Environment.NewLine)
                             ' Marks each split as written, which is what makes the check at the
                             ' top of the loop skip it later.
-                            flit.Add(Split.Item("FITID"))
+                            writtenIds.Add(splitRow.Item("FITID"))
                         Next
                     End If
                     SplitRows = Nothing
@@ -80,8 +80,8 @@ Partial Public Class Form1
                 End If
             Next
             ' Puts a blank line between account sections but not after the last one.
-            If TRNS.Keys.Count > 1 AndAlso
-            Not Array.IndexOf(TRNS.Keys.ToArray, account) = (TRNS.Keys.Count - 1) Then
+            If balances.Keys.Count > 1 AndAlso
+            Not Array.IndexOf(balances.Keys.ToArray, account) = (balances.Keys.Count - 1) Then
 
                 QIFtext.Append(vbNewLine)
             End If

@@ -62,7 +62,7 @@ Public Class OptionsTests
         Using p = New Program().Open()
             Program.Settings.QIFuserDir = String.Empty
             Ui.Run(Sub() p.Form.LinkLabel4.Links(0).Enabled = True)
-            Ui.CallPrivate(p.Form, "LinkLabel5_LinkClicked", p.Form.LinkLabel4, New LinkLabelLinkClickedEventArgs(Nothing))
+            Ui.CallPrivate(p.Form, "SaveFolderLink_LinkClicked", p.Form.LinkLabel4, New LinkLabelLinkClickedEventArgs(Nothing))
             Dim qifDefault = Path.Combine(p.Root, "Documents", "QIF Files")
             Assert.True(Ui.WaitFor(Function() Directory.Exists(qifDefault)))
             Assert.Equal(qifDefault, Program.Settings.QIFuserDir)
