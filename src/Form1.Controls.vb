@@ -397,13 +397,13 @@ Partial Public Class Form1
                 ' An existing output is never overwritten. Only the status text in column 3
                 ' changes.
                 If Me.TargetExists(fileName, "ofx") Then
-                    rr.Cells(3).Value = "OK. OFX File exists."
+                    rr.Cells("Status").Value = "OK. OFX File exists."
                 Else
                     Me.WriteOFXAsync(e)
                 End If
 
                 If Me.TargetExists(fileName, "qif") Then
-                    rr.Cells(3).Value = "OK. QIF file exists."
+                    rr.Cells("Status").Value = "OK. QIF file exists."
                 Else
                     Me.WriteQIF(e)
                 End If
@@ -413,7 +413,7 @@ Partial Public Class Form1
                     If Not Me.TargetExists(fileName, "ofx") Then
                         Me.WriteOFXAsync(e)
                     Else
-                        rr.Cells(3).Value = "OK. OFX File exists."
+                        rr.Cells("Status").Value = "OK. OFX File exists."
                     End If
                 End If
 
@@ -421,7 +421,7 @@ Partial Public Class Form1
                     If Not Me.TargetExists(fileName, "qif") Then
                         Me.WriteQIF(e)
                     Else
-                        rr.Cells(3).Value = "OK. QIF file exists."
+                        rr.Cells("Status").Value = "OK. QIF file exists."
                     End If
                 End If
             End If

@@ -77,7 +77,7 @@ Partial Public Class Form1
                 Try
                     ' The extension check is case-sensitive, so ".TXT" or ".STA" files are counted as
                     ' not added.
-                    If Not rowfiles.Contains(scanfile) AndAlso {".mt940", ".txt", ".sta"}.Contains(Path.GetExtension(scanfile)) Then
+                    If Not rowfiles.Contains(scanfile) AndAlso Me.FileExtensions.Contains(Path.GetExtension(scanfile)) Then
                         Dim blockcontent = FileParser.GetBlock("4", File.ReadAllText(scanfile))
 
                         Dim origbal As New List(Of String)
@@ -199,7 +199,7 @@ Partial Public Class Form1
             Else
                 ' This status is reached when the needed outputs already exist, or when
                 ' SaveFileType is neither "QIF" nor "OFX".
-                row.Cells(3).Value = $"{If(My.Settings.SaveBoth, "OFX and QIF files exist.", If(My.Settings.SaveFileType.Equals("QIF"), "QIF", "OFX") & " file exists @ " & File.GetLastWriteTime(If(My.Settings.SaveFileType.Equals("QIF"), qifFile, ofxFile)))}"
+                row.Cells("Status").Value = $"{If(My.Settings.SaveBoth, "OFX and QIF files exist.", If(My.Settings.SaveFileType.Equals("QIF"), "QIF", "OFX") & " file exists @ " & File.GetLastWriteTime(If(My.Settings.SaveFileType.Equals("QIF"), qifFile, ofxFile)))}"
             End If
         Next
     End Sub
