@@ -5,8 +5,6 @@ Imports Windows.System
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    'QIF/OFX folders.
-
     ''' <summary>
     ''' F12 and F6 work only outside the Store app, F8 only inside it with storeTest set. F3 ignores
     ''' any error.

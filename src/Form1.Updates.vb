@@ -4,8 +4,6 @@ Imports Microsoft.Win32
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    'Required by the Windows Form Designer
-
     Private Async Sub LinkLabel2_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) _
         Handles LinkLabel2.LinkClicked
         If IsRunningAsUwp() Then
@@ -139,8 +137,8 @@ Partial Public Class Form1
             File.Exists(Path.Combine(GetDownloadsFolder(), "mt940update.exe")) Then
             Try
                 'Run update with /S for silent install.
-                'カレントユーザープロファイルシステムディレクトリにインストールされている場合、
-                'すべてのユーザーは更新するときに影響を受けないで、現在のユーザーの下に自動的にそれを更新します。
+                'Installed under the user's local application data, it is updated for the current
+                'user only, and other users are not affected; otherwise it is updated for all users.
                 Process.Start(Path.Combine(GetDownloadsFolder(), "mt940update.exe"),
                               $"/S {If(My.Application.Info.DirectoryPath.StartsWith(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)), "/currentuser", "/allusers")}")
 
